@@ -33,6 +33,7 @@ Partial Public Class frmH0103MT
     ''' </summary>
     Private mblnH0120起動済(30) As Boolean
     Private mintN As Integer = 0
+    Private mdtmOldProcTime As DateTime
 #End Region
 
 #Region "XMLファイル"

@@ -241,7 +241,7 @@ Module mod売上Pos
                                 End If
 
                                 If intW1 = 29 Then
-                                    intBangou = fncWeather(strFileName, mlstT_TR(0).intDKUBN)
+                                    intBangou = fncWeather(strFileName, mlstT_MA(0).intDKUBN)
                                     mlstM_MA.Clear()
                                     mlstBara_MA.Clear()
                                     mlstT_MA.Clear()
