@@ -29,7 +29,7 @@ Public Class AppRun
         Next
         Common("Xml会社") = "1" : Common("Xml端末") = "7" : Common("XmlMATE") = "0" : Common("Xml下代表示") = "1"
         Common("Xmlオラクル") = "127.0.0.1:" & Port & "/h0103mt" : Common("XmlオラクルUSER") = "mate" : Common("XmlオラクルPASS") = "mate"
-        Common("XmlUSER_DIR") = "USER" : Common("XmlLOG_PATH") = Path.Combine(Home, "LOG")
+        Common("Xml実行チェック") = "False" : Common("XmlUSER_DIR") = "USER" : Common("XmlLOG_PATH") = Path.Combine(Home, "LOG")
         Hai("XmlRadioHandy") = "0" : Hai("XmlPos") = "1" : Hai("XmlFtpRoot") = Path.Combine(Home, "FTP")
         Hai("XmlKaisya") = "1" : Hai("XmlShow") = "1" : Hai("XmlTenpoTitle") = "店舗"
         Db.Reset()
