@@ -23,9 +23,9 @@ Public Class AppRun
         For Each strSub In {"LOG", "FTP", "JANAL"}
             Directory.CreateDirectory(Path.Combine(Home, strSub))
         Next
-        Dim strBin As String = Path.GetDirectoryName(GetType(AppRun).Assembly.Location)
+        Dim strBin As String = AppDomain.CurrentDomain.BaseDirectory
         For Each strFile In Directory.GetFiles(strBin)
-            If strFile.EndsWith(".dll") OrElse strFile.EndsWith("H0103MT.exe") Then File.Copy(strFile, Path.Combine(Dir, Path.GetFileName(strFile)))
+            If strFile.EndsWith(".dll") OrElse strFile.Contains("H0103MT.exe") Then File.Copy(strFile, Path.Combine(Dir, Path.GetFileName(strFile)))
         Next
         Common("Xml会社") = "1" : Common("Xml端末") = "7" : Common("XmlMATE") = "0" : Common("Xml下代表示") = "1"
         Common("Xmlオラクル") = "127.0.0.1:" & Port & "/h0103mt" : Common("XmlオラクルUSER") = "mate" : Common("XmlオラクルPASS") = "mate"
@@ -64,6 +64,8 @@ Public Class AppRun
         WriteIni()
         Dim psi As New ProcessStartInfo("mono", "H0103MT.exe " & strArgs) With {.WorkingDirectory = Dir, .UseShellExecute = False}
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
+        ' The single-instance pipe lives in TMPDIR: each run gets its own.
+        psi.EnvironmentVariables("TMPDIR") = Home
         Return Process.Start(psi)
     End Function
 
@@ -85,16 +87,27 @@ Public Class AppRun
         Return sb.ToString
     End Function
 
-    ''' <summary>Waits for a top-level window whose title is strTitle; its X window id, or "" when none came.</summary>
+    ''' <summary>Waits for a window (or control) whose title is strTitle; its X window id, or "" when none came.</summary>
     Public Shared Function WaitWindow(strTitle As String, Optional intSeconds As Integer = 60) As String
         Dim dtmEnd As DateTime = Now.AddSeconds(intSeconds)
-        Do While Now < dtmEnd
-            Dim strId As String = Xdotool("search --name ^" & strTitle & "$").Trim
-            If strId <> "" Then Return strId.Split(CChar(vbLf))(0)
+        Do
+            Dim psi As New ProcessStartInfo("xwininfo", "-root -tree") With {.UseShellExecute = False, .RedirectStandardOutput = True, .StandardOutputEncoding = Encoding.UTF8}
+            Using p As Process = Process.Start(psi)
+                Dim m = Text.RegularExpressions.Regex.Match(p.StandardOutput.ReadToEnd(), "(0x[0-9a-f]+) """ & Text.RegularExpressions.Regex.Escape(strTitle) & """:")
+                p.WaitForExit()
+                If m.Success Then Return m.Groups(1).Value
+            End Using
             Threading.Thread.Sleep(500)
-        Loop
+        Loop While Now < dtmEnd
         Return ""
     End Function
+
+    ''' <summary>Clicks the control titled strTitle (holding Shift when asked).</summary>
+    Public Shared Sub Click(strTitle As String, Optional blnShift As Boolean = False)
+        Dim strId As String = WaitWindow(strTitle)
+        Assert.NotEqual("", strId)
+        Xdotool("mousemove --window " & strId & " 10 8 " & If(blnShift, "keydown shift sleep 0.3 click 1 sleep 3 keyup shift", "click 1"))
+    End Sub
 
     Public Shared Function Xdotool(strArgs As String) As String
         Dim psi As New ProcessStartInfo("xdotool", strArgs) With {.UseShellExecute = False, .RedirectStandardOutput = True}
@@ -109,8 +122,9 @@ End Class
 ''' <summary>SQL on the test database through the program's Oracle client.</summary>
 Public Module Db
     Public Function Exec(strSQL As String, ParamArray values() As Object) As Integer
-        Using cnn As New OracleConnection(AppRun.Connect)
-            cnn.Open()
+        Dim cnn As New OracleConnection(AppRun.Connect)
+        cnn.Open()
+        Try
             Using cmd As OracleCommand = cnn.CreateCommand()
                 cmd.CommandText = strSQL
                 Dim i As Integer = 0
@@ -120,12 +134,15 @@ Public Module Db
                 Next
                 Return cmd.ExecuteNonQuery()
             End Using
-        End Using
+        Finally
+            cnn.Close()
+        End Try
     End Function
 
     Public Function Query(strSQL As String) As DataTable
-        Using cnn As New OracleConnection(AppRun.Connect)
-            cnn.Open()
+        Dim cnn As New OracleConnection(AppRun.Connect)
+        cnn.Open()
+        Try
             Using cmd As OracleCommand = cnn.CreateCommand()
                 cmd.CommandText = strSQL
                 Dim dt As New DataTable
@@ -134,7 +151,9 @@ Public Module Db
                 End Using
                 Return dt
             End Using
-        End Using
+        Finally
+            cnn.Close()
+        End Try
     End Function
 
     Public Function Scalar(strSQL As String) As Object
