@@ -15,6 +15,6 @@ for name in FrmHandy EndHostMsHT Backup H0120TY ExtCall; do
   cp "$TOP/stubs/Launcher/bin/Debug/net48/Launcher.exe" "$BIN/$name.exe"
 done
 cd "$BIN"
-export MONO_IOMAP=all
+export MONO_IOMAP=all LANG=C.UTF-8
 if [ -z "$DISPLAY" ]; then exec xvfb-run -a mono H0103MT.exe "$@"; fi
 exec mono H0103MT.exe "$@"

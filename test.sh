@@ -7,7 +7,7 @@ BIN=$(ls -d /usr/lib/postgresql/*/bin | sort -V | tail -1)
 trap 'runuser -u postgres -- "$BIN/pg_ctl" -D "$PGDIR" -m fast stop >/dev/null 2>&1; rm -rf "$PGDIR"' EXIT
 "$TOP/db/start.sh" "$PGDIR" 5434 || exit 1
 dotnet build "$TOP/stubs/Launcher/Launcher.vbproj" -nologo -v q >/dev/null || exit 1
-export MONO_IOMAP=all H0103MT_TEST_PORT=5434
+export MONO_IOMAP=all H0103MT_TEST_PORT=5434 LANG=C.UTF-8
 LOG=$(mktemp)
 xvfb-run -a -s "-screen 0 1280x1024x24" dotnet test "$TOP/tests/H0103MT.Tests/H0103MT.Tests.vbproj" -nologo 2>&1 | tee "$LOG"
 rc=${PIPESTATUS[0]}
