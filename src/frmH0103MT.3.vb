@@ -59,7 +59,7 @@ Partial Public Class frmH0103MT
             End If
 
             If gblnASP Then
-                gstrDirJanal = "C:\Janal\Kaisya" & gintIni会社.ToString
+                gstrDirJanal = IO.Path.GetFullPath("C:\Janal\Kaisya" & gintIni会社.ToString)
                 If Not My.Computer.FileSystem.DirectoryExists(gstrDirJanal) Then
                     My.Computer.FileSystem.CreateDirectory(gstrDirJanal)
                 End If

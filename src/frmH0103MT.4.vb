@@ -751,7 +751,7 @@ Partial Public Class frmH0103MT
                         End If
 
                         fsZenmen = New FileStream(strGetFileName, FileMode.Append, FileAccess.Write, FileShare.Read)
-                        swZenmen = New StreamWriter(fsZenmen, System.Text.Encoding.UTF8)
+                        swZenmen = New StreamWriter(fsZenmen, System.Text.Encoding.UTF8) With {.NewLine = vbCrLf}
 
                     End If
                     writePrevFileName = strGetFileName

@@ -374,7 +374,7 @@ Partial Public Class frmH0103MT
             If CInt(row("OPEN_SW")) = 0 And row("TANMATU").ToString.Trim.ToUpper = "MATE" Then
                 '取り込んだデータをBackUpファイルに追加する
 
-                strPosRecvDir = GetRegDir(row, mudtXmlIni.XmlFtpRoot) + "BackUp\"
+                strPosRecvDir = GetRegDir(row, mudtXmlIni.XmlFtpRoot) + "BackUP\"
 
                 If Directory.Exists(strPosRecvDir) = False Then
                     Continue For

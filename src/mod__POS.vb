@@ -241,6 +241,8 @@ Module mod売上Pos
                                 End If
 
                                 If intW1 = 29 Then
+                                    ' fncWeather keys EIGYO by gobjURTZ.mudtKey; this slip's key is in gobjTRTZ.
+                                    gobjURTZ.mudtKey = clsURTZ.ClsURTZ.CopyFields(Of clsURTZ.ClsURTZ.Data_Key)(gobjTRTZ.mudtKey)
                                     intBangou = fncWeather(strFileName, mlstT_MA(0).intDKUBN)
                                     mlstM_MA.Clear()
                                     mlstBara_MA.Clear()

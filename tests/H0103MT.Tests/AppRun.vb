@@ -44,6 +44,7 @@ Public Class AppRun
     End Sub
 
     Private Sub WriteXml(strName As String, strRoot As String, dic As Dictionary(Of String, String))
+        If dic Is Nothing Then Return       'a settings file left out (set to Nothing)
         Dim sb As New StringBuilder("<?xml version=""1.0"" encoding=""Shift_JIS""?>" & vbLf & "<" & strRoot & ">" & vbLf)
         For Each kv In dic
             sb.Append("  <" & kv.Key & ">" & Security.SecurityElement.Escape(kv.Value) & "</" & kv.Key & ">" & vbLf)
