@@ -144,9 +144,17 @@ Namespace Global.Oracle.DataAccess.Client
             Return mcmdPg.ExecuteNonQuery()
         End Function
 
+        ''' <summary>
+        ''' Oracle lets a connection run other commands while a reader is open; PostgreSQL does not, so
+        ''' the rows are read at once and the reader goes over them.
+        ''' </summary>
         Public Function ExecuteReader() As OracleDataReader
             mcmdPg.CommandText = OracleSql.Rewrite(CommandText)
-            Return New OracleDataReader(mcmdPg.ExecuteReader())
+            Dim tbl As New DataTable
+            Using rdr As New OracleDataReader(mcmdPg.ExecuteReader())
+                tbl.Load(rdr)
+            End Using
+            Return New OracleDataReader(tbl.CreateDataReader())
         End Function
 
         Public Function ExecuteScalar() As Object
@@ -180,14 +188,14 @@ Namespace Global.Oracle.DataAccess.Client
     End Class
 
     ''' <summary>
-    ''' Oracle data reader over an NpgsqlDataReader (an IDataReader, so DataTable.Load reads it). As with
+    ''' Oracle data reader over the rows read (an IDataReader, so DataTable.Load reads it). As with
     ''' Oracle, column names come back upper-case and numbers without trailing zeros (100.00 gives 100).
     ''' </summary>
     Public Class OracleDataReader
         Implements IDataReader
-        Private mrdrPg As NpgsqlDataReader
+        Private mrdrPg As DbDataReader
 
-        Friend Sub New(rdr As NpgsqlDataReader)
+        Friend Sub New(rdr As DbDataReader)
             mrdrPg = rdr
         End Sub
 

@@ -80,6 +80,18 @@ Public Class SalesTests
     End Sub
 
     <Fact>
+    Public Sub Special_price_cost_comes_from_TOKBI_and_the_nationality_code_from_SNAME_57()
+        ' TOKBI cost 55 with and without tax alike: the pre-tax cost is taken out at department 10's rate 8 (55 / 1.08).
+        Db.Exec("INSERT INTO TOKBI (KAISYA, TENPO, CD, JAN, DKIN, DKINS) VALUES (1, 1, 3, 4901111111110, 55, 55)")
+        Db.Exec("INSERT INTO SNAME (KAISYA, MAIN, SUB, NM) VALUES (1, 57, 840, 'USA')")
+        Dim strFields() As String = M(101, 0, 1, 10, 4901111111110, 1, 100, 108).Split(","c)
+        strFields(14) = "3" : strFields(36) = "USA"
+        WriteSales(app.RegDir(1, 1, Path.Combine(app.Dir, "USER", ASP)), String.Join(",", strFields), T(101, 0, 1, 108), T(101, 0, 0, 108, 0, 108))
+        app.Run(ASP)
+        Assert.Equal("3 51 55 USA 840", Text("SELECT TOKUBAI, DKIN, DKINS, MEN_STATE, MEN_STATE_CD FROM URTZM WHERE DENP = 101"))
+    End Sub
+
+    <Fact>
     Public Sub Options_create_products_write_back_prices_and_fill_loans_order_sales_receivables_and_rewrite_slips()
         ' 999/29 price write-back, 401 loans for tender 3, 389 order-sales copy, 253 receivables, 254 KMFSUB; no 43 row: creation.
         Db.Exec("INSERT INTO SNAME (KAISYA, MAIN, SUB, NM, VALUE1, VALUE2) VALUES (1, 999, 29, 'x', 1, 0), (1, 999, 401, 'x', 1, 3)," &
