@@ -92,6 +92,22 @@ Public Class SalesTests
     End Sub
 
     <Fact>
+    Public Sub Store_0_products_are_copied_to_the_store_or_read_as_they_are_under_SNAME_40()
+        Db.Exec("INSERT INTO SYOHN (KAISYA, TENPO, CD, NM, BUMON, TAXNO, UKIN, UKINS, TANI) VALUES (1, 0, 4906666666660, '本部品', 10, 1, 100, 108, 1)")
+        Dim strDir As String = app.RegDir(1, 1, Path.Combine(app.Dir, "USER", ASP))
+        WriteSales(strDir, M(101, 0, 1, 10, 4906666666660, 1, 100, 108), T(101, 0, 1, 108), T(101, 0, 0, 108, 0, 108))
+        app.Run(ASP)
+        Assert.Equal("0 本部品|1 本部品", Text("SELECT TENPO, NM FROM SYOHN WHERE CD = 4906666666660 ORDER BY TENPO"))
+        ' With products company-wide (999/40) the store-0 product serves the line and no store copy is made.
+        Db.Exec("DELETE FROM SYOHN WHERE TENPO = 1")
+        Db.Exec("INSERT INTO SNAME (KAISYA, MAIN, SUB, NM, VALUE1) VALUES (1, 999, 40, 'x', 1)")
+        WriteSales(strDir, M(102, 0, 1, 10, 4906666666660, 1, 100, 108), T(102, 0, 1, 108), T(102, 0, 0, 108, 0, 108))
+        app.Run(ASP)
+        Assert.Equal("0", Text("SELECT TENPO FROM SYOHN WHERE CD = 4906666666660"))
+        Assert.Equal("本部品", Text("SELECT NAME FROM URTZM WHERE DENP = 102"))
+    End Sub
+
+    <Fact>
     Public Sub Options_create_products_write_back_prices_and_fill_loans_order_sales_receivables_and_rewrite_slips()
         ' 999/29 price write-back, 401 loans for tender 3, 389 order-sales copy, 253 receivables, 254 KMFSUB; no 43 row: creation.
         Db.Exec("INSERT INTO SNAME (KAISYA, MAIN, SUB, NM, VALUE1, VALUE2) VALUES (1, 999, 29, 'x', 1, 0), (1, 999, 401, 'x', 1, 3)," &
