@@ -108,6 +108,16 @@ Public Class SalesTests
     End Sub
 
     <Fact>
+    Public Sub Department_without_a_cost_rate_takes_the_store_rate_of_the_last_two_months_from_SITZM()
+        Db.Exec("INSERT INTO BUMON (KAISYA, CD, NM, GENKARITU, TAXNO) VALUES (1, 30, '惣菜', 0, 1)")
+        Db.Exec("INSERT INTO SITZM (KAISYA, S_DATE, TENPO, REGNO, KUBN, DENP, GYO, BUMON, DKEI, UKEI) VALUES (1, :D, 1, 1, 1, 1, 1, 30, 700, 1000)",
+                CInt(Today.ToString("yyyyMMdd")))
+        WriteSales(app.RegDir(1, 1, Path.Combine(app.Dir, "USER", ASP)), M(101, 0, 1, 30, 0, 1, 200, 216), T(101, 0, 1, 216), T(101, 0, 0, 216, 0, 216))
+        app.Run(ASP)
+        Assert.Equal("140", Text("SELECT DKIN FROM URTZM WHERE DENP = 101"))
+    End Sub
+
+    <Fact>
     Public Sub Options_create_products_write_back_prices_and_fill_loans_order_sales_receivables_and_rewrite_slips()
         ' 999/29 price write-back, 401 loans for tender 3, 389 order-sales copy, 253 receivables, 254 KMFSUB; no 43 row: creation.
         Db.Exec("INSERT INTO SNAME (KAISYA, MAIN, SUB, NM, VALUE1, VALUE2) VALUES (1, 999, 29, 'x', 1, 0), (1, 999, 401, 'x', 1, 3)," &
