@@ -159,14 +159,15 @@ Public Class clsUriFile
                 urtzKey.intDENP = row("DENP")
 
                 Dim tenderData As DataTable = SelectTenderData(urtzKey)
-                ' A failed tender query still writes three blank columns to keep the line width.
-                If (tenderData Is Nothing) Then
+                ' A failed tender query, or a slip without tender rows, still writes three blank
+                ' columns to keep the line width.
+                If (tenderData Is Nothing) OrElse tenderData.Rows.Count = 0 Then
                     items.Add(String.Empty)
                     items.Add(String.Empty)
                     items.Add(String.Empty)
                 Else
                     ' Rows are ordered by TENDER_CD, so only the lowest-coded payment method is
-                    ' written. If there are no tender rows, no tender columns are added.
+                    ' written.
                     For Each tenderRow As DataRow In tenderData.Rows
                         items.Add(tenderRow("TENDER_CD"))
                         items.Add(tenderRow("TENDER_NM"))
@@ -174,7 +175,7 @@ Public Class clsUriFile
                         Exit For
                     Next
                 End If
-                lines.Add(String.Join(",", items))
+                lines.Add(String.Join(",", items.Select(AddressOf fncCsvItem)))
 
                 ' Each row is appended and flushed on its own, so rows written before an exception
                 ' stay in the file.
@@ -188,6 +189,13 @@ Public Class clsUriFile
         Catch ex As Exception
             Write_Log("clsUriFile.Write", "★Error : " & ex.Message)
         End Try
+    End Function
+
+    ''' <summary>A value with a comma, quote or line break is quoted, so it stays one column.</summary>
+    Private Shared Function fncCsvItem(item As Object) As String
+        Dim strItem As String = item.ToString
+        If strItem.IndexOfAny({","c, """"c, ControlChars.Cr, ControlChars.Lf}) < 0 Then Return strItem
+        Return """" & strItem.Replace("""", """""") & """"
     End Function
 
     Private Function SelectUriData(criteria As Criteria) As DataTable

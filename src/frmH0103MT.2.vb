@@ -305,6 +305,7 @@ Partial Public Class frmH0103MT
         myProcess.Start()
 
         myProcess.WaitForExit()
+        myProcess.Dispose()
 
         sbResultLog_Write(HohanFileResult)
     End Sub

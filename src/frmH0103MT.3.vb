@@ -55,6 +55,7 @@ Partial Public Class frmH0103MT
                 objProc.Start()
                 ' Blocks the loop for up to five minutes while the terminal program runs.
                 objProc.WaitForExit(300000)
+                objProc.Dispose()
                 blnFirst = False
             End If
 
@@ -87,20 +88,26 @@ Lfor:
                 End If
 
                 '終了時にCSV吸い上げを行う
+                ' When the database cannot be opened, the sales files are left as they are and
+                ' the shutdown steps go on.
                 If gblnWriteCsv And Not gblnASP Then
-                    If gobjCommDB.mcnnMate.State <> ConnectionState.Open Then
-                        gobjCommDB.mcnnMate.Open()
-                    End If
+                    Try
+                        If gobjCommDB.mcnnMate.State <> ConnectionState.Open Then
+                            gobjCommDB.mcnnMate.Open()
+                        End If
 
-                    Dim objUriFile As New clsUriFile(gintSTART_Date, gstrCsvCopyDirectry)
-                    ' 売上ﾌｧｲﾙをﾊﾞｯｸｱｯﾌﾟ
-                    If objUriFile.Write(gintSTART_Date, gintSTART_Time, True) Then
-                        objUriFile.Copy()
-                    End If
-                    OracleConnection.ClearAllPools()
-                    If gobjCommDB.mcnnMate.State = ConnectionState.Open Then
-                        gobjCommDB.mcnnMate.Close()
-                    End If
+                        Dim objUriFile As New clsUriFile(gintSTART_Date, gstrCsvCopyDirectry)
+                        ' 売上ﾌｧｲﾙをﾊﾞｯｸｱｯﾌﾟ
+                        If objUriFile.Write(gintSTART_Date, gintSTART_Time, True) Then
+                            objUriFile.Copy()
+                        End If
+                        OracleConnection.ClearAllPools()
+                        If gobjCommDB.mcnnMate.State = ConnectionState.Open Then
+                            gobjCommDB.mcnnMate.Close()
+                        End If
+                    Catch exp
+                        Write_Log("mblnLoop", "▲Error Oracle Open : " & exp.Message)
+                    End Try
                 End If
 
                 ' Backup.exe starts after the sales files are written.
@@ -497,7 +504,7 @@ Lfor:
                     strSQL = fncMakeSQL_SSYOHN_51(intKaisya, lngTenpo)
                     blnFlag = gobjTENPO.pfcSQL_DataTable_EXEC(strSQL, Tanka51)
                     Set_KUKIN1(Tanka51)
-                    blnFlag = AppendAllRegDir(intKaisya, dtbRegMf, Tanka51, lngTenpo)
+                    blnFlag = blnFlag AndAlso AppendAllRegDir(intKaisya, dtbRegMf, Tanka51, lngTenpo)
                     If blnFlag Then
                         Write_Log("AppendCSV51", "○Append Success SSYOHN 区分51")
                     Else

@@ -746,8 +746,10 @@ Partial Public Class frmH0103MT
                         End If
 
                         'キー生成
+                        ' A target that cannot be indexed fails the whole file (-1), so the
+                        ' source goes to the error folder and no line is lost.
                         If MakeIndex(strGetFileName) <> 0 Then
-                            Exit Do
+                            Throw New IOException("MakeIndex " & strGetFileName)
                         End If
 
                         fsZenmen = New FileStream(strGetFileName, FileMode.Append, FileAccess.Write, FileShare.Read)

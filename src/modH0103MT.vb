@@ -827,6 +827,8 @@ Module modH0103MT
         Catch ex As Exception
             Write_Log("ExecuteNonQuery", "■SqlExecute Failure  SQL = " & strSQL & "  " & ex.Message)
             fncExecuteNonQuery = -1
+        Finally
+            wobjCommand.Dispose()
         End Try
 
     End Function

@@ -764,7 +764,7 @@ Module modH0103MyTool
         ' Characters are dropped from the end until the Shift_JIS byte count fits, so a
         ' double-byte character is never split. The result can therefore be one byte short: "あい"
         ' at width 3 gives "あ".
-        Do While iLen >= 1
+        Do While iLen >= 0
             strRtn = strSorce.Substring(0, iLen)
             iLenB = System.Text.Encoding.GetEncoding("Shift_JIS").GetByteCount(strRtn)
             If iLenB <= intWidth Then

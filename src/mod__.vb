@@ -439,6 +439,7 @@ Module mod前受
 
                     ' The parent line's tax number replaces the component's only when it is
                     ' nonzero.
+                    udtM_T.intTAXNO = gobjSYOHN.mudtSYOHN(i_userkey).EffectiveTaxNo1
                     If udtM.intTAXNO <> 0 Then udtM_T.intTAXNO = udtM.intTAXNO    ' 20120713add
                     udtTaxInfo = gobjTaxmf.GetTaxInfo(udtM_T.intTAXNO, intSDate)
                     If udtTaxInfo Is Nothing Then

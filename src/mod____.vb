@@ -793,6 +793,8 @@ Module mod売上共通
                 Exit For
             End If
         Next
+        ' With no part added there is nothing to spread the gap over.
+        If lstBara.Count = intCnt Then Return intSETProduct
 
         ' SA is how far the parts' list total exceeds what was charged for the set. It is positive
         ' when the set sold below the sum of its parts. Parts of 600 and 400 against a header of

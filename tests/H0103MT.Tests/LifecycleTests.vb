@@ -155,4 +155,38 @@ Public Class LifecycleTests
         Assert.Contains("AppQuit", app.LogText)
     End Sub
 
+    <Fact>
+    Public Sub At_quit_time_without_database_runs_Backup_and_closes_leaving_the_sales_csv()
+        Dim app As New AppRun
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../stubs/Launcher/bin/Debug/net48/Launcher.exe"), Path.Combine(app.Dir, "Backup.exe"))
+        Db.Exec("INSERT INTO SNAME (KAISYA, MAIN, SUB, NM, VALUE1) VALUES (1, 999, 291, 'CSV', 1)")
+        Db.Exec("UPDATE SYSTM SET S_TIME = :T", CInt(Now.AddMinutes(If(Now.Second < 40, 1, 2)).ToString("HHmm")))
+        Dim strMoto As String = Path.Combine(app.Dir, "C:/MATE/CSV", "MOTO" & Today.ToString("yyyyMMdd") & ".CSV")
+        File.WriteAllText(strMoto, "KEPT" & vbCrLf)
+        ' The database refuses the program's user once it has started.
+        Dim cnn As New Oracle.DataAccess.Client.OracleConnection(AppRun.Connect.Replace("User Id=mate", "User Id=postgres"))
+        cnn.Open()
+        Try
+            Using p As Process = app.Start()
+                Assert.NotEqual("", AppRun.WaitWindow("集配信  Ver 1.0.0.0"))
+                Threading.Thread.Sleep(3000)
+                Using cmd = cnn.CreateCommand()
+                    cmd.CommandText = "ALTER ROLE mate CONNECTION LIMIT 0"
+                    cmd.ExecuteNonQuery()
+                End Using
+                Dim blnEnded As Boolean = p.WaitForExit(200000)
+                If Not blnEnded Then p.Kill()
+                Assert.True(blnEnded)
+            End Using
+        Finally
+            Using cmd = cnn.CreateCommand()
+                cmd.CommandText = "ALTER ROLE mate CONNECTION LIMIT -1"
+                cmd.ExecuteNonQuery()
+            End Using
+            cnn.Close()
+        End Try
+        Assert.True(File.Exists(Path.Combine(app.Dir, "Backup.exe.Result")))
+        Assert.Equal("KEPT" & vbCrLf, File.ReadAllText(strMoto))
+    End Sub
+
 End Class

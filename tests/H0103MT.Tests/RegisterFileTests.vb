@@ -60,6 +60,27 @@ Public Class RegisterFileTests
     End Sub
 
     <Fact>
+    Public Sub Set_parts_of_an_advance_line_without_a_tax_number_take_their_own()
+        Dim strReg As String = Nothing
+        Dim app As AppRun = NewApp(strReg)
+        Db.Exec("INSERT INTO TAXMF (KAISYA, CD, ZDATE, RITU1, RITU2) VALUES (1, 1, 0, 8, 8), (1, 2, 0, 10, 10)")
+        Db.Exec("INSERT INTO SYOHN (KAISYA, TENPO, CD, NM, BUMON, TAXNO, SETKUB) VALUES (1, 1, 4902222222220, 'ギフト', 10, 1, 1)," &
+                " (1, 1, 4903333333330, '湯呑', 10, 2, 0), (1, 1, 4904444444440, '急須', 10, 2, 0)")
+        Db.Exec("INSERT INTO SETMF (KAISYA, TENPO, CD, GYO, JAN, KOSU, UKIN, UKINS) VALUES " &
+                "(1, 1, 4902222222220, 1, 4903333333330, 1, 600, 660), (1, 1, 4902222222220, 2, 4904444444440, 1, 400, 440)")
+        ' The line's last lookup, the size name, must succeed for the set to be expanded.
+        Db.Exec("INSERT INTO SNAME (KAISYA, MAIN, SUB, NM) VALUES (1, 6, 0, 'F')")
+        ' Set line (field 29 = 3) with fields 30-45, tax number (field 45) 0.
+        Dim strFields() As String = M("80", 20240115, 1, 301, 1).Split(","c)
+        strFields(12) = "4902222222220" : strFields(29) = "3"
+        File.WriteAllLines(Path.Combine(strReg, "240115100000-SEND-TEN.CSV"), {
+            String.Join(",", strFields) & ",500,550" & String.Concat(Enumerable.Repeat(",0", 14)), T("81", 20240115, 1, 301, 0)}, New UTF8Encoding(False))
+        app.Run("ARG")
+        Assert.Equal("1 2 10|2 2 10", String.Join("|", Db.Query("SELECT BGYO, TAXNO, TAXRATE FROM TRTZM WHERE DENP = 301 AND BGYO > 0 ORDER BY BGYO").Rows.Cast(Of DataRow).Select(
+            Function(r) r(0).ToString & " " & r(1).ToString & " " & CDec(r(2)).ToString("0.##"))))
+    End Sub
+
+    <Fact>
     Public Sub Kind_29_slip_creates_or_updates_the_EIGYO_row_with_the_weather_code()
         Dim strReg As String = Nothing
         Dim app As AppRun = NewApp(strReg)
@@ -105,6 +126,14 @@ Public Class RegisterFileTests
         Assert.Equal({"0", "1", Now.ToString("yyyyMMdd")}, {dt.Rows(0)(0).ToString, dt.Rows(0)(1).ToString, dt.Rows(0)(2).ToString})
         Assert.Equal("1", dt.Rows(1)(0).ToString)
         Assert.True(File.Exists(Path.Combine(app.Dir, "USER", "ARG", "KAISYA1", "ErrData", "T00001R002-240115-REN-JANAL.TXT")))
+
+        ' A journal file that cannot be indexed: the lines stay, in the error folder.
+        Dim strBad As String = Path.Combine(app.Dir, "C:", "Janal", "Kaisya1", "240116-K1T00001R001.JNL")
+        File.WriteAllText(strBad, "x" & vbCrLf)
+        File.WriteAllLines(Path.Combine(strReg, "240116-JANAL.TXT"), {J("06", "00000006001", "REC 6").Replace("240115", "240116")}, New UTF8Encoding(False))
+        app.Run("ARG")
+        Assert.True(File.Exists(Path.Combine(app.Dir, "USER", "ARG", "KAISYA1", "ErrData", "T00001R001-240116-REN-JANAL.TXT")))
+        Assert.Equal("1", Db.Scalar("SELECT EOD FROM REGMF WHERE CD = 1").ToString)
     End Sub
 
 End Class

@@ -150,7 +150,7 @@ Public Class SalesTests
         Dim strUri As String = Path.Combine(app.Home, "URI")
         Db.Exec("INSERT INTO SNAME (KAISYA, MAIN, SUB, NM, NM2, VALUE1) VALUES (1, 999, 291, 'x', '', 1), (1, 999, 230, 'x', :NM2, 0)," &
                 " (1, 999, 43, 'x', '', 1), (1, 7, 1, '現金', '', 0)", strUri)
-        Db.Exec("INSERT INTO TENPO (KAISYA, CD, NM) VALUES (1, 1, '本店')")
+        Db.Exec("INSERT INTO TENPO (KAISYA, CD, NM) VALUES (1, 1, '本店,駅前')")
         WriteSales(app.RegDir(1, 1, Path.Combine(app.Dir, "USER", ASP)),
             M(101, 0, 1, 10, 4906666666660, 1, 300, 324), T(101, 0, 1, 324), T(101, 0, 0, 324, 0, 324))
         app.Run(ASP)
@@ -158,8 +158,22 @@ Public Class SalesTests
         Assert.Equal("0 0", Text("SELECT COUNT(*), (SELECT COUNT(*) FROM SSYOHN) FROM SYOHN WHERE CD = 4906666666660"))
         Dim strDate As String = Today.ToString("yyyyMMdd")
         Dim strMoto As String = File.ReadAllText(Path.Combine(app.Dir, "C:/MATE/CSV", "MOTO" & strDate & ".CSV"))
-        Assert.Equal("1,本店,20240510,1200,1,101,売上,0,5,1,4906666666660,0,10,未登録,1,0,0,0,324,300,0,1,現金,", strMoto.TrimEnd())
+        ' A name with a comma is quoted, so it stays one column.
+        Assert.Equal("1,""本店,駅前"",20240510,1200,1,101,売上,0,5,1,4906666666660,0,10,未登録,1,0,0,0,324,300,0,1,現金,", strMoto.TrimEnd())
         Assert.Equal(strMoto, File.ReadAllText(Path.Combine(strUri, "URI" & strDate & ".CSV")))
+    End Sub
+
+    <Fact>
+    Public Sub Set_whose_part_product_is_missing_is_imported_without_parts()
+        Db.Exec("INSERT INTO SYOHN (KAISYA, TENPO, CD, NM, BUMON, TAXNO, UKIN, UKINS, SETKUB, TANI) VALUES (1, 1, 4907777777770, '詰合せ', 10, 1, 500, 540, 1, 1)")
+        Db.Exec("INSERT INTO SETMF (KAISYA, TENPO, CD, GYO, JAN, KOSU, UKIN, UKINS) VALUES (1, 1, 4907777777770, 1, 4909999999990, 1, 500, 540)")
+        Dim strDir As String = app.RegDir(1, 1, Path.Combine(app.Dir, "USER", ASP))
+        WriteSales(strDir, M(101, 0, 1, 10, 4907777777770, 1, 500, 540), T(101, 0, 1, 540), T(101, 0, 0, 540, 0, 540))
+        app.Run(ASP)
+        Assert.Contains("バラ商品情報 無し", app.LogText)
+        Assert.Equal("0", Text("SELECT RECV FROM REGMF"))
+        Assert.False(Directory.Exists(Path.Combine(app.Dir, "USER", ASP, "KAISYA1", "ErrData")))
+        Assert.Equal("4907777777770 0", Text("SELECT JAN, (SELECT COUNT(*) FROM SITZM WHERE BGYO > 0) FROM URTZM WHERE DENP = 101"))
     End Sub
 
     <Fact>
