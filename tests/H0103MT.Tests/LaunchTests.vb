@@ -1,6 +1,6 @@
 Imports System.IO
 
-''' <summary>Job 14 ASP mode, job 16 handheld terminal, job 17 helper program, job 18 H0120TY.</summary>
+''' <summary>ASP mode, handheld terminal, helper program and H0120TY.</summary>
 Public Class LaunchTests
 
     ''' <summary>Puts the stand-in program (stubs/Launcher) beside the program under strName.</summary>

@@ -1,6 +1,6 @@
 Imports System.IO
 
-''' <summary>Job 1 start-up error paths and settings, job 12 quit time, job 13 log button, job 19 housekeeping.</summary>
+''' <summary>Start-up error paths and settings, quit time, log button and housekeeping.</summary>
 Public Class LifecycleTests
 
     ''' <summary>Answers the 確認 message box; the program must then end.</summary>

@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.Text
 
-''' <summary>Job 7 advance payments, job 8 weather, job 9 journal collection (ASP mode, one pass).</summary>
+''' <summary>Advance payments, weather and journal collection (ASP mode, one pass).</summary>
 Public Class RegisterFileTests
 
     ''' <summary>An app with REGMF register 1/1 (MATE, open); returns the register folder of the ASP root.</summary>

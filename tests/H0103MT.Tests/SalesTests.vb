@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.Text
 
-''' <summary>Job 6 sales collection, job 11 sales CSV, job 15 error dialog.</summary>
+''' <summary>Sales collection, sales CSV and error dialog.</summary>
 Public Class SalesTests
     Private Const ASP As String = "ARG"
     Private ReadOnly app As New AppRun

@@ -1,6 +1,6 @@
 Imports System.IO
 
-''' <summary>Job 1 start-up, job 2 register list, job 13 quit and log buttons.</summary>
+''' <summary>Start-up, register list, quit and log buttons.</summary>
 Public Class StartupTests
 
     <Fact>
