@@ -24,11 +24,11 @@ Module mod売上共通
 
         Dim udtM As New clsURTZ.ClsURTZ.Data_M
         Dim lngJan As Long
-        Dim intTENPO_D As Integer
+        Dim intTaxYmd As Integer
 
         lngJan = CLng(strFields(12))
-        ' intTENPO_D stays 0, so every tax-rate lookup in this function uses store 0.
-        intTENPO_D = 0
+        ' intTaxYmd stays 0, so every tax-rate lookup in this function uses the system date.
+        intTaxYmd = 0
 
         ' A fresh one-element array keeps an earlier line's department from being read. Until a
         ' lookup fills it, mudtBUMON(0) holds only default values, which matters for the SIRTAX
@@ -88,7 +88,7 @@ Module mod売上共通
 
                 ' A department line's cost is the price in field 17 times the cost rate, rounded
                 ' to whole units by gint端数処理. A price of 1,080 at a rate of 65 gives 702.
-                .mdecDKIN = CDec(CDec(strFields(17)) * decGenkaritu / 100)
+                .mdecDKIN = CDec(strFields(17)) * decGenkaritu / 100
                 .mdecDKIN = fncRound(.mdecDKIN, 0, gint端数処理)
 
                 .EffectiveTaxNo1 = gobjBumon.mudtBUMON(0).EffectiveTaxNo1
@@ -98,7 +98,7 @@ Module mod売上共通
 
                 udtM.intTAXNO_D = .EffectiveTaxNoD
 
-                Dim taxInfo As clsTAXMF.TaxInfo = gobjTaxmf.GetTaxInfo(.EffectiveTaxNoD, intTENPO_D)
+                Dim taxInfo As clsTAXMF.TaxInfo = gobjTaxmf.GetTaxInfo(.EffectiveTaxNoD, intTaxYmd)
                 If taxInfo Is Nothing Then
                     udtM.decTAXRATE_D = 0
                     Write_Log("fncGet税込額", "▲税率の取得失敗。 税率 = 0")
@@ -202,7 +202,7 @@ Module mod売上共通
 
             udtM.intTAXNO_D = gobjSYOHN.mudtSYOHN(0).EffectiveTaxNoD
 
-            Dim objTaxInfo As clsTAXMF.TaxInfo = gobjTaxmf.GetTaxInfo(gobjSYOHN.mudtSYOHN(0).EffectiveTaxNoD, intTENPO_D)
+            Dim objTaxInfo As clsTAXMF.TaxInfo = gobjTaxmf.GetTaxInfo(gobjSYOHN.mudtSYOHN(0).EffectiveTaxNoD, intTaxYmd)
             If objTaxInfo Is Nothing Then
                 udtM.decTAXRATE_D = 0
                 Write_Log("fncGet税込額", "▲税率の取得失敗。 税率 = 0")
@@ -224,7 +224,7 @@ Module mod売上共通
 
                         Dim decGenkaritu As Decimal
                         decGenkaritu = gobjBumon.mudtBUMON(0).mdecGENKARITU
-                        .mdecDKIN = CDec(decUriage * decGenkaritu / 100)
+                        .mdecDKIN = decUriage * decGenkaritu / 100
                         .mdecDKIN = fncRound(.mdecDKIN, 0, gint端数処理)
                     End If
 
@@ -319,7 +319,7 @@ Module mod売上共通
         udtM.decDKIN = gobjSYOHN.mudtSYOHN(0).mdecDKIN
         udtM.decDKINS = gobjSYOHN.mudtSYOHN(0).mdecDKINS
         If gblnPosDKIN AndAlso strFields.Length > 41 AndAlso blnFromPos Then
-            Dim udtDKIN As Decimal
+            Dim decDKIN As Decimal
             ' Field 41 is read reversed only when field 39 is not blank. Otherwise it is taken as
             ' written.
             If Trim(strFields(39)) <> "" Then
@@ -329,12 +329,12 @@ Module mod売上共通
                     Dim strNumber As String = strFields(41).PadLeft(6, "0"c)
                     Dim Number() As Char = strNumber.ToCharArray()
                     Array.Reverse(Number)
-                    udtDKIN = CDec(New String(Number))
+                    decDKIN = CDec(New String(Number))
                 Else
-                    udtDKIN = CDec(strFields(41))
+                    decDKIN = CDec(strFields(41))
                 End If
             Else
-                udtDKIN = CDec(strFields(41))
+                decDKIN = CDec(strFields(41))
             End If
 
             Dim cTax As New cls共通.mclsTAX
@@ -343,16 +343,16 @@ Module mod売上共通
             ' both. Any other setting ignores field 41 and keeps the product's costs.
             Select Case gintPosDKIN_TAXKUBN
                 Case 0    '出力データは税込み額なので必要なし
-                    udtM.decDKIN = udtDKIN
-                    udtM.decDKINS = cTax.GetPriceWithTax(udtDKIN, udtM.decTAXRATE_D, 0, gint端数処理)
+                    udtM.decDKIN = decDKIN
+                    udtM.decDKINS = cTax.GetPriceWithTax(decDKIN, udtM.decTAXRATE_D, 0, gint端数処理)
 
                 Case 1    '出力データは税抜き額なので税込み額を再計算する
-                    udtM.decDKIN = cTax.GetPriceWithoutTax(udtDKIN, udtM.decTAXRATE_D, 0, gint端数処理)
-                    udtM.decDKINS = udtDKIN
+                    udtM.decDKIN = cTax.GetPriceWithoutTax(decDKIN, udtM.decTAXRATE_D, 0, gint端数処理)
+                    udtM.decDKINS = decDKIN
 
                 Case 2    '原価はすべて同額
-                    udtM.decDKIN = udtDKIN
-                    udtM.decDKINS = udtDKIN
+                    udtM.decDKIN = decDKIN
+                    udtM.decDKINS = decDKIN
             End Select
         End If
 
@@ -561,7 +561,7 @@ Module mod売上共通
 
         '>>> 20181108 単品で明細に税番が設定されてない場合(Length>45)でも、部門より税番が取得できない対応
         '--------------------------------------------------------------------------
-        Dim taxInfoM As clsTAXMF.TaxInfo = gobjTaxmf.GetTaxInfo(udtM.intTAXNO, intTENPO_D)
+        Dim taxInfoM As clsTAXMF.TaxInfo = gobjTaxmf.GetTaxInfo(udtM.intTAXNO, intTaxYmd)
         ' The rate is looked up for the final tax number, after field 45 may have replaced it. If
         ' the lookup fails, the rate keeps its initial value.
         If Not taxInfoM Is Nothing Then
@@ -920,19 +920,19 @@ Module mod売上共通
         If strFields(2) = gstrRestTenpo AndAlso udtT.intDKUBN = 2 Then
             '休日店と同一で券売釣銭の場合
             'strFields(2)  = 店ｺｰﾄﾞ
-            Dim strT As String
+            Dim strBookNo As String
             ' CStr keeps the scale CDec read from the field, so 5 and 5.00 make different keys.
             ' The gditRestTender keys must match the text form in the file.
-            strT = CStr(udtT.DecDATA3)
+            strBookNo = CStr(udtT.DecDATA3)
 
             'dicKey(CIndex)   : BookNo
             'dicValue(CIndex) : 手段 
-            Dim iTmp As Integer
-            If gditRestTender.ContainsKey(strT) Then
-                iTmp = CInt(gditRestTender(strT))
+            Dim intTender As Integer
+            If gditRestTender.ContainsKey(strBookNo) Then
+                intTender = CInt(gditRestTender(strBookNo))
                 ' Only a positive mapped value replaces DKUBN, and DATA3 is then cleared.
-                If 0 < iTmp Then
-                    udtT.intDKUBN = CInt(gditRestTender(strT))
+                If 0 < intTender Then
+                    udtT.intDKUBN = CInt(gditRestTender(strBookNo))
                     udtT.DecDATA3 = 0
                 End If
             End If
@@ -960,7 +960,7 @@ Module mod売上共通
                 ' code is used as the number itself, and a customer is created for it. A code of 0
                 ' or less is kept as the number without a lookup.
                 If 0 < .lngCCD Then
-                    If gobjKmf.fncGetByCCD(CLng(.lngCCD)) Then
+                    If gobjKmf.fncGetByCCD(.lngCCD) Then
                         .lngKYAKU = gobjKmf.mudtKMF(0).mlngCD
                     Else
                         .lngKYAKU = .lngCCD
@@ -1027,9 +1027,9 @@ Module mod売上共通
         ' Returns the line count on success, 0 when the slip exists, and -1 when the check or a
         ' write fails. The three lists are always emptied.
         Dim intRecCount As Integer
-        Dim strSTRSQL As String = ""
+        Dim strResult As String = ""
         Dim strLogMsg As String = ""
-        Dim blnThereWasInCase As Boolean = False
+        Dim blnOldDenpDeleted As Boolean = False
         Dim blnUpdatePoint As Boolean = False
         Dim strSQL As String
 
@@ -1072,7 +1072,7 @@ Module mod売上共通
             .mintT_udt_Max = gobjURTZ.mudtT.Length - 1
             .mintM_Raed_Max = 0
 
-            blnThereWasInCase = False
+            blnOldDenpDeleted = False
             Dim lngKyakuWk As Long
             ' With gint顧客番号除く at 1, the duplicate check ignores the customer number. The number is
             ' restored right after the check, before anything else uses the key.
@@ -1092,15 +1092,15 @@ Module mod売上共通
                 strLogMsg = "    伝票番号=" & gobjURTZ.mudtKey.intDENP.ToString & "    レジ番号=" & gobjURTZ.mudtKey.intREGNO.ToString & "    ﾌｧｲﾙ名=" & strFileForLog
                 If DeleteOldDenp(gobjURTZ.mudtKey) Then
                     intRecCount = 0
-                    strSTRSQL = "○既存伝票削除 成功。"
-                    ' blnThereWasInCase marks a rewrite, and a rewrite skips the point update
+                    strResult = "○既存伝票削除 成功。"
+                    ' blnOldDenpDeleted marks a rewrite, and a rewrite skips the point update
                     ' below.
-                    blnThereWasInCase = True    'H23.02.15 チェック
+                    blnOldDenpDeleted = True    'H23.02.15 チェック
                 Else
-                    strSTRSQL = "■既存伝票削除 失敗。"
+                    strResult = "■既存伝票削除 失敗。"
                     intRecCount = -1
                 End If
-                Write_Log("CheckExistsInsert", strSTRSQL & strLogMsg)
+                Write_Log("CheckExistsInsert", strResult & strLogMsg)
             End If
 
             If intRecCount = 0 Then
@@ -1120,7 +1120,7 @@ Module mod売上共通
             gobjURTZ.mblnKmfUpdate禁止 = True ' 20090905
             '   ポイントを更新することになったよう
 
-            If blnThereWasInCase = False Then
+            If blnOldDenpDeleted = False Then
                 ' Only the first DKUBN 28 row is applied, and one with DATA13 of 1 is skipped. A
                 ' failed update jumps to WRITE_FINISH before the slip is written, leaving blnFlag
                 ' False.
@@ -1132,7 +1132,7 @@ Module mod売上共通
                             blnUpdatePoint = True
                             If Update_KmfPoint(udtT, gobjURTZ.mudtKey) < 0 Then
                                 blnFlag = False
-                                strSTRSQL = "■顧客ﾎﾟｲﾝﾄの更新 失敗。"
+                                strResult = "■顧客ﾎﾟｲﾝﾄの更新 失敗。"
                                 strLogMsg = "    伝票番号=" & gobjURTZ.mudtKey.intDENP.ToString & "    レジ番号=" & gobjURTZ.mudtKey.intREGNO.ToString & "    ﾌｧｲﾙ名=" & strFileForLog
                                 GoTo WRITE_FINISH
                             End If
@@ -1152,7 +1152,7 @@ Module mod売上共通
                     If udtT.intDKUBN = 0 Then
                         If Update_KmfTanto(udtT, gobjURTZ.mudtKey) < 0 Then
                             blnFlag = False
-                            strSTRSQL = "■顧客担当者の更新 失敗。"
+                            strResult = "■顧客担当者の更新 失敗。"
                             strLogMsg = "    伝票番号=" & gobjURTZ.mudtKey.intDENP.ToString & "    レジ番号=" & gobjURTZ.mudtKey.intREGNO.ToString & "    ﾌｧｲﾙ名=" & strFileForLog
                             GoTo WRITE_FINISH
                         End If
@@ -1266,9 +1266,9 @@ Module mod売上共通
             If blnFlag Then
                 intRecordCount = lstM.Count
 
-                strSTRSQL = "○売上 書込成功。"
+                strResult = "○売上 書込成功。"
                 If gobjURTZ.mintM_udt_Max = 0 Then
-                    strSTRSQL = "★明細ｾﾞﾛ書込成功。"
+                    strResult = "★明細ｾﾞﾛ書込成功。"
                 End If
                 strLogMsg = "    伝票番号=" & gobjURTZ.mudtKey.intDENP.ToString & "    レジ番号=" & gobjURTZ.mudtKey.intREGNO.ToString & "    件数=" & intRecordCount.ToString & "(" & gobjURTZ.mintM_udt_Max.ToString & ")    ﾌｧｲﾙ名=" & strFileForLog
 
@@ -1304,12 +1304,12 @@ Module mod売上共通
                             ' log.
                             If gobjKmf.fnc顧客_変更() Then
                                 blnUpdatePoint = True
-                                strSTRSQL = "○顧客ﾏｽﾀｰ売掛残 更新成功  \" & gobjKmf.mudtKMF(0).mdecURIZAN
+                                strResult = "○顧客ﾏｽﾀｰ売掛残 更新成功  \" & gobjKmf.mudtKMF(0).mdecURIZAN
                             Else
-                                strSTRSQL = "■顧客ﾏｽﾀｰ売掛残の更新失敗  "
+                                strResult = "■顧客ﾏｽﾀｰ売掛残の更新失敗  "
                             End If
 
-                            Write_Log("CheckExistsInsert", strSTRSQL & strLogMsg)
+                            Write_Log("CheckExistsInsert", strResult & strLogMsg)
 
                     End Select
 
@@ -1324,12 +1324,12 @@ Module mod売上共通
                         Case 1, 2, 11, 12
 
                             If gobjKmfSub.fncUpdateVALUE1(gobjURTZ, 0) Then
-                                strSTRSQL = "○顧客SUBﾏｽﾀｰ 売上個数 更新成功"
+                                strResult = "○顧客SUBﾏｽﾀｰ 売上個数 更新成功"
                             Else
-                                strSTRSQL = "■顧客SUBﾏｽﾀｰ 売上個数の更新失敗  "
+                                strResult = "■顧客SUBﾏｽﾀｰ 売上個数の更新失敗  "
                             End If
 
-                            Write_Log("CheckExistsInsert", strSTRSQL & strLogMsg)
+                            Write_Log("CheckExistsInsert", strResult & strLogMsg)
                     End Select
 
                 End If
@@ -1356,15 +1356,15 @@ Module mod売上共通
                 End If
 
             Else
-                strSTRSQL = "■売上 書込失敗。"
+                strResult = "■売上 書込失敗。"
                 strLogMsg = "    伝票番号=" & gobjURTZ.mudtKey.intDENP.ToString & "    レジ番号=" & gobjURTZ.mudtKey.intREGNO.ToString & "    ﾌｧｲﾙ名=" & strFileForLog
             End If
         ElseIf intRecCount < 0 Then
-            strSTRSQL = "■売上有無ﾁｪｯｸ 失敗。"
+            strResult = "■売上有無ﾁｪｯｸ 失敗。"
             strLogMsg = "    伝票番号=" & gobjURTZ.mudtKey.intDENP.ToString & "    レジ番号=" & gobjURTZ.mudtKey.intREGNO.ToString & "    ﾌｧｲﾙ名=" & strFileForLog
         Else
             intRecordCount = 0
-            strSTRSQL = "▲売上 既に存在。"
+            strResult = "▲売上 既に存在。"
             strLogMsg = "    伝票番号=" & gobjURTZ.mudtKey.intDENP.ToString & "    レジ番号=" & gobjURTZ.mudtKey.intREGNO.ToString & "    ﾌｧｲﾙ名=" & strFileForLog
 
             ' A slip that is already imported still gets its loan if it has none.
@@ -1389,7 +1389,7 @@ Module mod売上共通
         End If
 
 WRITE_FINISH:
-        Write_Log("CheckExistsInsert", strSTRSQL & strLogMsg)
+        Write_Log("CheckExistsInsert", strResult & strLogMsg)
 
         ' The customer send file is made only after a successful write that changed points or the
         ' receivable balance.
@@ -1401,7 +1401,7 @@ WRITE_FINISH:
             .lblDenp.Text = gobjURTZ.mudtKey.intDENP.ToString
             .lblRegNo.Text = gobjURTZ.mudtKey.intREGNO.ToString
             .lblUriFile.Text = strFileForLog
-            .lblUriResult.Text = strSTRSQL
+            .lblUriResult.Text = strResult
         End With
 
         ' The caller's lists are emptied on every path, including the jumps to WRITE_FINISH, so
@@ -1551,7 +1551,7 @@ WRITE_FINISH:
     ''' </summary>
     Public Function CreateSyohn(ByVal strFields() As String, ByVal blnFlag As Boolean) As Boolean
 
-        Dim blnSyohnFind As Boolean
+        Dim blnBumonFind As Boolean
         Dim strHINNAME As String = "未登録"
         Dim strHINNM_K As String = "ﾐﾄｳﾛｸ"
         Dim intURITAX As Integer = 1
@@ -1559,10 +1559,10 @@ WRITE_FINISH:
         Dim decGENKARITU As Decimal = 0
         Dim intPBAISU As Integer = 1
         Dim intMENKUBN As Integer = 9
-        Dim intBUMON7 As Integer = 1
-        Dim intBUMON8 As Integer = 1
+        Dim intTAXNO As Integer = 1
+        Dim intTAXNO_D As Integer = 1
 
-        Dim intTenpoK As Integer = CInt(strFields(1))     '   営業年月日から店舗に変更 97/06/30
+        Dim intSDate As Integer = CInt(strFields(1))     '   営業年月日から店舗に変更 97/06/30
         gobjSYOHN.mudtSYOHN(0).mintTENPO = CInt(strFields(2))
         If gintSyohnTenpoLock = 1 Then                                           '>>V.2.26
             gobjSYOHN.mudtSYOHN(0).mintTENPO = 0
@@ -1577,8 +1577,8 @@ WRITE_FINISH:
             gobjBumon.mudtBUMON = New clsBUMON.mclsBUMON.Data(0) {}
             gobjBumon.mudtBUMON(0).mintKAISYA = gintNowKaisya
             gobjBumon.mudtBUMON(0).mintCD = CInt(strFields(10))
-            blnSyohnFind = gobjBumon.fnc部門_get()
-            If blnSyohnFind Then
+            blnBumonFind = gobjBumon.fnc部門_get()
+            If blnBumonFind Then
 
                 '   ０６：部門ﾏｽﾀｰ
                 strHINNAME = gobjBumon.mudtBUMON(0).mstrNM
@@ -1601,8 +1601,8 @@ WRITE_FINISH:
                 End If
                 intPBAISU = gobjBumon.mudtBUMON(0).mintPBAISU
                 intMENKUBN = gobjBumon.mudtBUMON(0).mintMENKUBN
-                intBUMON7 = gobjBumon.mudtBUMON(0).EffectiveTaxNo1
-                intBUMON8 = gobjBumon.mudtBUMON(0).EffectiveTaxNoD
+                intTAXNO = gobjBumon.mudtBUMON(0).EffectiveTaxNo1
+                intTAXNO_D = gobjBumon.mudtBUMON(0).EffectiveTaxNoD
             Else
                 If gint緊急登録商品の税区分設定元 = 1 Then
                     intURITAX = CInt(strFields(15))
@@ -1622,7 +1622,7 @@ WRITE_FINISH:
                 .mintPBAISU = intPBAISU
                 .mintMIX = CInt(strFields(13))   '   １４：M区分
                 .mlngTANTO = CLng(strFields(9))  '   ？１５：担当者
-                .mintTAXNO = intBUMON7
+                .mintTAXNO = intTAXNO
                 ' A tax number in field 45 overrides the department's.
                 If 45 < strFields.Length Then
                     .mintTAXNO = CInt(strFields(45))
@@ -1637,11 +1637,11 @@ WRITE_FINISH:
 
                 ' Cost comes from the price after the POS override. 1,500 at a rate of 70 gives
                 ' 1,050.
-                .mdecDKIN = CDec(.mdecUKIN * decGENKARITU / 100)
+                .mdecDKIN = .mdecUKIN * decGENKARITU / 100
                 .mdecDKIN = fncRound(.mdecDKIN, 0, gint端数処理)
-                .mintTAXNO_D = intBUMON8
+                .mintTAXNO_D = intTAXNO_D
 
-                Dim taxInfo As clsTAXMF.TaxInfo = gobjTaxmf.GetTaxInfo(intBUMON8, intTenpoK)
+                Dim taxInfo As clsTAXMF.TaxInfo = gobjTaxmf.GetTaxInfo(intTAXNO_D, intSDate)
                 Dim decTAXRATE As Decimal = 0
                 If taxInfo Is Nothing Then
                     Write_Log("fncGet税込額", "▲税率の取得失敗。 税率 = 0")
@@ -1658,28 +1658,28 @@ WRITE_FINISH:
                 ' Same field-41 handling as in fncSetMeisaiData, except the reversed reading does
                 ' not depend on field 39.
                 If gblnPosDKIN AndAlso strFields.Length > 41 Then
-                    Dim udtDKIN As Decimal
+                    Dim decDKIN As Decimal
                     If gblnPosDKIN_RightToLeft Then
                         Dim strNumber As String = strFields(41).PadLeft(6, "0"c)
                         Dim Number() As Char = strNumber.ToCharArray()
                         Array.Reverse(Number)
-                        udtDKIN = CDec(New String(Number))
+                        decDKIN = CDec(New String(Number))
                     Else
-                        udtDKIN = CDec(strFields(41))
+                        decDKIN = CDec(strFields(41))
                     End If
 
                     Select Case gintPosDKIN_TAXKUBN
                         Case 0    '出力データは税込み額なので必要なし
-                            .mdecDKIN = udtDKIN
-                            .mdecDKINS = objTax.GetPriceWithTax(udtDKIN, decTAXRATE, 0, gint端数処理)
+                            .mdecDKIN = decDKIN
+                            .mdecDKINS = objTax.GetPriceWithTax(decDKIN, decTAXRATE, 0, gint端数処理)
 
                         Case 1    '出力データは税抜き額なので税込み額を再計算する
-                            .mdecDKIN = objTax.GetPriceWithoutTax(udtDKIN, decTAXRATE, 0, gint端数処理)
-                            .mdecDKINS = udtDKIN
+                            .mdecDKIN = objTax.GetPriceWithoutTax(decDKIN, decTAXRATE, 0, gint端数処理)
+                            .mdecDKINS = decDKIN
 
                         Case 2    '原価はすべて同額
-                            .mdecDKIN = udtDKIN
-                            .mdecDKINS = udtDKIN
+                            .mdecDKIN = decDKIN
+                            .mdecDKINS = decDKIN
                     End Select
                 End If
 
@@ -2075,7 +2075,7 @@ WRITE_FINISH:
         Dim rec As OracleDataReader
         Dim oraCommand As New OracleCommand()
         Dim strSQL As New System.Text.StringBuilder
-        Dim intBuff As Integer
+        Dim intBumon As Integer
 
         rec = Nothing
 
@@ -2108,11 +2108,11 @@ WRITE_FINISH:
                     ' the product has none.
                     If CInt(strFields(15)) <> 2 Then                '非課税（販売）
                         If udtSyohn.mdecDKIN = udtSyohn.mdecDKINS Then
-                            intBuff = udtSyohn.mintBUMON            '[H20.02.13] 特売時商品の部門を参照させる
-                            If intBuff = 0 Then
-                                intBuff = CInt(strFields(10))
+                            intBumon = udtSyohn.mintBUMON            '[H20.02.13] 特売時商品の部門を参照させる
+                            If intBumon = 0 Then
+                                intBumon = CInt(strFields(10))
                             End If
-                            udtSyohn.mdecDKIN = fncGet税抜額(udtSyohn.mdecDKINS, gint端数処理, intBuff)
+                            udtSyohn.mdecDKIN = fncGet税抜額(udtSyohn.mdecDKINS, gint端数処理, intBumon)
                         End If
                     End If
                 Else
@@ -2141,7 +2141,6 @@ WRITE_FINISH:
 
         Dim decPoint As Decimal
         Dim strUPDATE As String = ""
-        Dim intFLAG As Integer = 0
 
         ' A negative sum goes into the SQL with its own minus sign. DATA2 30, DATA3 0 and DATA4
         ' -10 give "POINT + 20", while -15 gives "POINT -15".
@@ -2166,9 +2165,7 @@ WRITE_FINISH:
         strUPDATE = strUPDATE & " where KAISYA = " & gintNowKaisya
         strUPDATE = strUPDATE & "  and CCD = " & udtKey.lngCCD
 
-        intFLAG = fncExecuteNonQuery(strUPDATE)
-
-        Update_KmfPoint = intFLAG
+        Update_KmfPoint = fncExecuteNonQuery(strUPDATE)
 
     End Function
 
@@ -2177,7 +2174,6 @@ WRITE_FINISH:
     ''' </summary>
     Private Function Update_KmfTanto(ByVal udtT As clsURTZ.ClsURTZ.Data_T, ByVal udtKey As clsURTZ.ClsURTZ.Data_Key) As Integer
         Dim strUPDATE As String = ""
-        Dim intFLAG As Integer = 0
 
         strUPDATE = " update KMF set"
 
@@ -2190,10 +2186,7 @@ WRITE_FINISH:
         strUPDATE = strUPDATE & " where KAISYA = " & gintNowKaisya
         strUPDATE = strUPDATE & "  and CCD = " & udtKey.lngCCD
 
-        intFLAG = fncExecuteNonQuery(strUPDATE)
-
-
-        Update_KmfTanto = intFLAG
+        Update_KmfTanto = fncExecuteNonQuery(strUPDATE)
 
     End Function
 
