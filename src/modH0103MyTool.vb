@@ -61,44 +61,44 @@ Module modH0103MyTool
                 ' and the department master is not tried.
                 If .fnc商品_get() And gobjSYOHN.mudtSYOHN(0).mintDELDATE = 0 Then
 
-                    Dim tmp As clsTAXMF.TaxInfo
+                    Dim udtTaxInfo As clsTAXMF.TaxInfo
 
                     '税率取得
-                    tmp = gobjTaxmf.GetTaxInfo(gobjSYOHN.mudtSYOHN(0).EffectiveTaxNo1,
+                    udtTaxInfo = gobjTaxmf.GetTaxInfo(gobjSYOHN.mudtSYOHN(0).EffectiveTaxNo1,
                                                           gobjCommDB.mintSYSDATE)
                     ' oTaxInfo must have elements 0 to 2 already holding objects, because a failed
                     ' lookup only sets CD and RITU on the existing element. The calculation then
                     ' carries on at rate 0 instead of stopping.
-                    If tmp Is Nothing Then
+                    If udtTaxInfo Is Nothing Then
                         Dim strLog1 As String = "▲税率の取得失敗(商品マスタ_税分類コード１)。 税率 = 0 "
                         strLog1 &= "    店舗=" & intTenpo.ToString & " 商品コード=" & lngJAN.ToString
                         oTaxInfo(0).CD = gobjSYOHN.mudtSYOHN(0).EffectiveTaxNo1
                         oTaxInfo(0).RITU = 0
                         Write_Log("fncGet税込額", strLog1)
                     Else
-                        oTaxInfo(0) = tmp
+                        oTaxInfo(0) = udtTaxInfo
                     End If
-                    tmp = gobjTaxmf.GetTaxInfo(gobjSYOHN.mudtSYOHN(0).EffectiveTaxNo2,
+                    udtTaxInfo = gobjTaxmf.GetTaxInfo(gobjSYOHN.mudtSYOHN(0).EffectiveTaxNo2,
                                                          gobjCommDB.mintSYSDATE)
-                    If tmp Is Nothing Then
+                    If udtTaxInfo Is Nothing Then
                         Dim strLog1 As String = "▲税率の取得失敗(商品マスタ_税分類コード２)。 税率 = 0"
                         strLog1 &= "    店舗=" & intTenpo.ToString & " 商品コード=" & lngJAN.ToString
                         oTaxInfo(1).CD = gobjSYOHN.mudtSYOHN(0).EffectiveTaxNo2
                         oTaxInfo(1).RITU = 0
                         Write_Log("fncGet税込額", strLog1)
                     Else
-                        oTaxInfo(1) = tmp
+                        oTaxInfo(1) = udtTaxInfo
                     End If
-                    tmp = gobjTaxmf.GetTaxInfo(gobjSYOHN.mudtSYOHN(0).EffectiveTaxNoD,
+                    udtTaxInfo = gobjTaxmf.GetTaxInfo(gobjSYOHN.mudtSYOHN(0).EffectiveTaxNoD,
                                                         gobjCommDB.mintSYSDATE)
-                    If tmp Is Nothing Then
+                    If udtTaxInfo Is Nothing Then
                         Dim strLog1 As String = "▲税率の取得失敗(商品マスタ_税分類コード原価)。 税率 = 0"
                         strLog1 &= "    店舗=" & intTenpo.ToString & " 商品コード=" & lngJAN.ToString
                         oTaxInfo(2).CD = gobjSYOHN.mudtSYOHN(0).EffectiveTaxNoD
                         oTaxInfo(2).RITU = 0
                         Write_Log("fncGet税込額", strLog1)
                     Else
-                        oTaxInfo(2) = tmp
+                        oTaxInfo(2) = udtTaxInfo
                     End If
 
                     ' All three slots are filled whatever the flag, so the caller gets every rate
@@ -127,8 +127,7 @@ Module modH0103MyTool
                                                                          int端数処理)
                     End Select
                 Else
-                    Dim strLog As String = "▲税率の取得失敗(商品マスタ)。 税率 = 0"
-                    Write_Log("fncGet税込額", strLog)
+                    Write_Log("fncGet税込額", "▲税率の取得失敗(商品マスタ)。 税率 = 0")
                 End If
             End With
         End If
@@ -152,12 +151,12 @@ Module modH0103MyTool
             ' looked up.
             If tfBUMON Or tfHINMO Then
 
-                Dim tmp As clsTAXMF.TaxInfo
+                Dim udtTaxInfo As clsTAXMF.TaxInfo
 
                 ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
                 '税率取得
-                tmp = gobjTaxmf.GetTaxInfo(intTAXNO(0), gobjCommDB.mintSYSDATE)
-                If tmp Is Nothing Then
+                udtTaxInfo = gobjTaxmf.GetTaxInfo(intTAXNO(0), gobjCommDB.mintSYSDATE)
+                If udtTaxInfo Is Nothing Then
                     Dim strLog1 As String = "▲税率の取得失敗(部門マスタ_税分類コード１)。 税率 = 0"
                     strLog1 &= "    店舗=" & intTenpo.ToString & " 商品コード=" & lngJAN.ToString
                     oTaxInfo(0).CD = intTAXNO(0)
@@ -168,27 +167,27 @@ Module modH0103MyTool
                     ' what the caller passed in.
                     Return 0
                 Else
-                    oTaxInfo(0) = tmp
+                    oTaxInfo(0) = udtTaxInfo
                 End If
-                tmp = gobjTaxmf.GetTaxInfo(intTAXNO(1), gobjCommDB.mintSYSDATE)
-                If tmp Is Nothing Then
+                udtTaxInfo = gobjTaxmf.GetTaxInfo(intTAXNO(1), gobjCommDB.mintSYSDATE)
+                If udtTaxInfo Is Nothing Then
                     Dim strLog1 As String = "▲税率の取得失敗(部門マスタ_税分類コード２)。 税率 = 0"
                     strLog1 &= "    店舗=" & intTenpo.ToString & " 商品コード=" & lngJAN.ToString
                     oTaxInfo(1).CD = intTAXNO(1)
                     oTaxInfo(1).RITU = 0
                     Write_Log("fncGet税込額", strLog1)
                 Else
-                    oTaxInfo(1) = tmp
+                    oTaxInfo(1) = udtTaxInfo
                 End If
-                tmp = gobjTaxmf.GetTaxInfo(intTAXNO(2), gobjCommDB.mintSYSDATE)
-                If tmp Is Nothing Then
+                udtTaxInfo = gobjTaxmf.GetTaxInfo(intTAXNO(2), gobjCommDB.mintSYSDATE)
+                If udtTaxInfo Is Nothing Then
                     Dim strLog1 As String = "▲税率の取得失敗(部門マスタ_税分類コード原価)。 税率 = 0"
                     strLog1 &= "    店舗=" & intTenpo.ToString & " 商品コード=" & lngJAN.ToString
                     oTaxInfo(2).CD = intTAXNO(2)
                     oTaxInfo(2).RITU = 0
                     Write_Log("fncGet税込額", strLog1)
                 Else
-                    oTaxInfo(2) = tmp
+                    oTaxInfo(2) = udtTaxInfo
                 End If
 
                 Select Case intCalcFlag
@@ -206,8 +205,7 @@ Module modH0103MyTool
         End If
 
         If tfBUMON = False Then
-            Dim strLog As String = "▲税率の取得失敗(部門マスタ)。 税率 = 0"
-            Write_Log("fncGet税込額", strLog)
+            Write_Log("fncGet税込額", "▲税率の取得失敗(部門マスタ)。 税率 = 0")
             fncGet税込額 = 0
         End If
     End Function
@@ -257,41 +255,41 @@ Module modH0103MyTool
                 ' returned.
                 If .fnc商品_get() And gobjSYOHN.mudtSYOHN(0).mintDELDATE = 0 Then
 
-                    Dim tmp As clsTAXMF.TaxInfo
+                    Dim udtTaxInfo As clsTAXMF.TaxInfo
 
                     '税率取得
-                    tmp = gobjTaxmf.GetTaxInfo(gobjSYOHN.mudtSYOHN(0).EffectiveTaxNo1,
+                    udtTaxInfo = gobjTaxmf.GetTaxInfo(gobjSYOHN.mudtSYOHN(0).EffectiveTaxNo1,
                                                           gobjCommDB.mintSYSDATE)
-                    If tmp Is Nothing Then
+                    If udtTaxInfo Is Nothing Then
                         Dim strLog1 As String = "▲税率の取得失敗(商品マスタ_税分類コード１)。 税率 = 0"
                         strLog1 &= "    店舗=" & intTenpo.ToString & " 商品コード=" & lngJAN.ToString
                         oTaxInfo(0).CD = gobjSYOHN.mudtSYOHN(0).EffectiveTaxNo1
                         oTaxInfo(0).RITU = 0
                         Write_Log("fncGet税抜額", strLog1)
                     Else
-                        oTaxInfo(0) = tmp
+                        oTaxInfo(0) = udtTaxInfo
                     End If
-                    tmp = gobjTaxmf.GetTaxInfo(gobjSYOHN.mudtSYOHN(0).EffectiveTaxNo2,
+                    udtTaxInfo = gobjTaxmf.GetTaxInfo(gobjSYOHN.mudtSYOHN(0).EffectiveTaxNo2,
                                                          gobjCommDB.mintSYSDATE)
-                    If tmp Is Nothing Then
+                    If udtTaxInfo Is Nothing Then
                         Dim strLog1 As String = "▲税率の取得失敗(商品マスタ_税分類コード２)。 税率 = 0"
                         strLog1 &= "    店舗=" & intTenpo.ToString & " 商品コード=" & lngJAN.ToString
                         oTaxInfo(1).CD = gobjSYOHN.mudtSYOHN(0).EffectiveTaxNo2
                         oTaxInfo(1).RITU = 0
                         Write_Log("fncGet税抜額", strLog1)
                     Else
-                        oTaxInfo(1) = tmp
+                        oTaxInfo(1) = udtTaxInfo
                     End If
-                    tmp = gobjTaxmf.GetTaxInfo(gobjSYOHN.mudtSYOHN(0).EffectiveTaxNoD,
+                    udtTaxInfo = gobjTaxmf.GetTaxInfo(gobjSYOHN.mudtSYOHN(0).EffectiveTaxNoD,
                                                         gobjCommDB.mintSYSDATE)
-                    If tmp Is Nothing Then
+                    If udtTaxInfo Is Nothing Then
                         Dim strLog1 As String = "▲税率の取得失敗(商品マスタ_税分類コード原価)。 税率 = 0"
                         strLog1 &= "    店舗=" & intTenpo.ToString & " 商品コード=" & lngJAN.ToString
                         oTaxInfo(2).CD = gobjSYOHN.mudtSYOHN(0).EffectiveTaxNoD
                         oTaxInfo(2).RITU = 0
                         Write_Log("fncGet税抜額", strLog1)
                     Else
-                        oTaxInfo(2) = tmp
+                        oTaxInfo(2) = udtTaxInfo
                     End If
 
                     Select Case intCalcFlag
@@ -321,8 +319,7 @@ Module modH0103MyTool
         Else
             ' This is logged for every lngJAN of 0 or less, including calls that go on to a
             ' department-based calculation below.
-            Dim strLog As String = "▲税率の取得失敗(商品マスタ）。 税率 = 0"
-            Write_Log("fncGet税抜額", strLog)
+            Write_Log("fncGet税抜額", "▲税率の取得失敗(商品マスタ）。 税率 = 0")
         End If
 
         Dim intTAXNO(2) As Integer
@@ -341,38 +338,38 @@ Module modH0103MyTool
             gobjCommDB.pfcGetSysdate()
             If tfBUMON Or tfHINMO Then
 
-                Dim tmp As clsTAXMF.TaxInfo
+                Dim udtTaxInfo As clsTAXMF.TaxInfo
 
                 ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
                 '税率取得
-                tmp = gobjTaxmf.GetTaxInfo(intTAXNO(0), gobjCommDB.mintSYSDATE)
+                udtTaxInfo = gobjTaxmf.GetTaxInfo(intTAXNO(0), gobjCommDB.mintSYSDATE)
                 ' Here the three codes are looked up in a chain: code 2 only after code 1 is
                 ' found, and the cost code only after code 2. A miss leaves the later slots as the
                 ' caller passed them, and the amount is still calculated.
-                If tmp Is Nothing Then
+                If udtTaxInfo Is Nothing Then
                     ' Department failures in this function log no store or product code.
                     Dim strLog1 As String = "▲税率の取得失敗(部門マスタ_税分類コード１)。 税率 = 0"
                     oTaxInfo(0).CD = intTAXNO(0)
                     oTaxInfo(0).RITU = 0
                     Write_Log("fncGet税抜額", strLog1)
                 Else
-                    oTaxInfo(0) = tmp
-                    tmp = gobjTaxmf.GetTaxInfo(intTAXNO(1), gobjCommDB.mintSYSDATE)
-                    If tmp Is Nothing Then
+                    oTaxInfo(0) = udtTaxInfo
+                    udtTaxInfo = gobjTaxmf.GetTaxInfo(intTAXNO(1), gobjCommDB.mintSYSDATE)
+                    If udtTaxInfo Is Nothing Then
                         Dim strLog1 As String = "▲税率の取得失敗(部門マスタ_税分類コード２)。 税率 = 0"
                         oTaxInfo(1).CD = intTAXNO(1)
                         oTaxInfo(1).RITU = 0
                         Write_Log("fncGet税抜額", strLog1)
                     Else
-                        oTaxInfo(1) = tmp
-                        tmp = gobjTaxmf.GetTaxInfo(intTAXNO(2), gobjCommDB.mintSYSDATE)
-                        If tmp Is Nothing Then
+                        oTaxInfo(1) = udtTaxInfo
+                        udtTaxInfo = gobjTaxmf.GetTaxInfo(intTAXNO(2), gobjCommDB.mintSYSDATE)
+                        If udtTaxInfo Is Nothing Then
                             Dim strLog1 As String = "▲税率の取得失敗(部門マスタ_税分類コード原価)。 税率 = 0"
                             oTaxInfo(2).CD = intTAXNO(2)
                             oTaxInfo(2).RITU = 0
                             Write_Log("fncGet税抜額", strLog1)
                         Else
-                            oTaxInfo(2) = tmp
+                            oTaxInfo(2) = udtTaxInfo
                         End If
                     End If
 
@@ -391,8 +388,7 @@ Module modH0103MyTool
             End If
 
             If tfBUMON = False Then
-                Dim strLog As String = "▲税率の取得失敗(部門マスタ）。 税率 = 0"
-                Write_Log("fncGet税抜額", strLog)
+                Write_Log("fncGet税抜額", "▲税率の取得失敗(部門マスタ）。 税率 = 0")
             End If
         End If
     End Function
@@ -407,15 +403,14 @@ Module modH0103MyTool
 
         gobjCommDB.pfcGetSysdate()
 
-        Dim tmp As clsTAXMF.TaxInfo
-        tmp = gobjTaxmf.GetTaxInfo(intZeiCD, gobjCommDB.mintSYSDATE)
+        Dim udtTaxInfo As clsTAXMF.TaxInfo
+        udtTaxInfo = gobjTaxmf.GetTaxInfo(intZeiCD, gobjCommDB.mintSYSDATE)
         ' An unknown code returns 0, so a return of 0 cannot tell an untaxed code from a failed
         ' lookup.
-        If tmp Is Nothing Then
-            Dim strLog As String = "▲税率の取得失敗。 税率 = 0"
-            Write_Log("fncGet税率2", strLog)
+        If udtTaxInfo Is Nothing Then
+            Write_Log("fncGet税率2", "▲税率の取得失敗。 税率 = 0")
         Else
-            fncGet税率 = tmp.RITU
+            fncGet税率 = udtTaxInfo.RITU
         End If
 
     End Function
@@ -441,20 +436,20 @@ Module modH0103MyTool
         gobjCommDB.pfcGetSysdate()
         If tfBUMON Or True Then
 
-            Dim tmp As clsTAXMF.TaxInfo
+            Dim udtTaxInfo As clsTAXMF.TaxInfo
 
             ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
             '税率取得
-            tmp = gobjTaxmf.GetTaxInfo(intTaxno, gobjCommDB.mintSYSDATE)
+            udtTaxInfo = gobjTaxmf.GetTaxInfo(intTaxno, gobjCommDB.mintSYSDATE)
             ' An unknown code returns 0, not an amount at rate 0, so callers cannot tell a failed
             ' lookup from a zero price.
-            If tmp Is Nothing Then
+            If udtTaxInfo Is Nothing Then
                 Dim strLog1 As String = "▲税率の取得失敗。 税率 = 0"
                 strLog1 &= "    税分類コード=" & intTaxno.ToString
                 Write_Log("fncGet税込額2", strLog1)
                 Return 0
             Else
-                Return gobj共通TAX.GetPriceWithTax(dec税抜額, tmp.RITU, 0, int端数処理)
+                Return gobj共通TAX.GetPriceWithTax(dec税抜額, udtTaxInfo.RITU, 0, int端数処理)
             End If
         End If
     End Function
@@ -482,20 +477,20 @@ Module modH0103MyTool
         gobjCommDB.pfcGetSysdate()
         If tfBUMON Or True Then
 
-            Dim tmp As clsTAXMF.TaxInfo
+            Dim udtTaxInfo As clsTAXMF.TaxInfo
 
             ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
             '税率取得
-            tmp = gobjTaxmf.GetTaxInfo(intTaxno, gobjCommDB.mintSYSDATE)
+            udtTaxInfo = gobjTaxmf.GetTaxInfo(intTaxno, gobjCommDB.mintSYSDATE)
             ' As with the tax-added version, an unknown code returns 0 rather than an amount at
             ' rate 0.
-            If tmp Is Nothing Then
+            If udtTaxInfo Is Nothing Then
                 Dim strLog1 As String = "▲税率の取得失敗。 税率 = 0"
                 strLog1 &= "    税分類コード=" & intTaxno.ToString
                 Write_Log("fncGet税抜額2", strLog1)
                 Return 0
             Else
-                Return gobj共通TAX.GetPriceWithoutTax(dec税込額, tmp.RITU, 0, int端数処理)
+                Return gobj共通TAX.GetPriceWithoutTax(dec税込額, udtTaxInfo.RITU, 0, int端数処理)
             End If
 
         End If
@@ -559,8 +554,7 @@ Module modH0103MyTool
         ' If the tax master check fails, decRitu stays 0 and the amount is still calculated and
         ' returned at rate 0.
         If tfBUMON = False Then
-            Dim strLog As String = "▲税率の取得失敗。 税率 = 0"
-            Write_Log("fncGet税込額", strLog)
+            Write_Log("fncGet税込額", "▲税率の取得失敗。 税率 = 0")
         End If
         ' gobj共通TAX takes its inputs through fields. All four must be set before subTAXIN, and the
         ' result must be read straight after.
@@ -627,8 +621,7 @@ Module modH0103MyTool
         ' Logged under the name fncGet税込額, so entries from this function appear under the
         ' tax-added function's name.
         If tfBUMON = False Then
-            Dim strLog As String = "▲税率の取得失敗。 税率 = 0"
-            Write_Log("fncGet税込額", strLog)
+            Write_Log("fncGet税込額", "▲税率の取得失敗。 税率 = 0")
         End If
         'subTAXOut
         With gobj共通TAX
@@ -654,14 +647,14 @@ Module modH0103MyTool
     Public Function fncCheckPrinter(strMyPrinter As String) As String
         Dim tfPrinterExist As Boolean = False
         Dim strDefaultPrinter As String = ""
-        Dim odjPS As New PrinterSettings
+        Dim objPS As New PrinterSettings
         ' Order of preference: strMyPrinter if installed, then gstrIniプリンター if installed, then the
         ' default printer. The result is "" when no installed printer is marked default.
         For Each prt As String In PrinterSettings.InstalledPrinters
             ' PrinterName must be set before IsDefaultPrinter is read, because the property
             ' reports on the printer currently named.
-            odjPS.PrinterName = prt
-            If odjPS.IsDefaultPrinter = True Then strDefaultPrinter = prt
+            objPS.PrinterName = prt
+            If objPS.IsDefaultPrinter = True Then strDefaultPrinter = prt
             If prt = gstrIniプリンター Then tfPrinterExist = True
             ' Returning here skips the rest of the list, which does not matter since the default
             ' printer is then not needed.
@@ -806,7 +799,7 @@ Module modH0103MyTool
 
         'strValue            前の値
         '変数宣言
-        Dim lngNENGETSUHI As Integer
+        Dim intNENGETSUHI As Integer
         Dim strChk As String
         Dim strNOW As String
         ' strValue must not be Nothing. Only "/" is removed, so any other non-digit makes CInt
@@ -826,20 +819,20 @@ Module modH0103MyTool
         ' "".
         Select Case Len(strChk)
             Case 1 To 2         'DD
-                lngNENGETSUHI = CInt(strNOW.Substring(0, 6)) * 100 + CInt(strChk)
+                intNENGETSUHI = CInt(strNOW.Substring(0, 6)) * 100 + CInt(strChk)
             Case 3 To 4         'MMDD
-                lngNENGETSUHI = CInt(strNOW.Substring(0, 4)) * 10000 + CInt(strChk)
+                intNENGETSUHI = CInt(strNOW.Substring(0, 4)) * 10000 + CInt(strChk)
             Case 5 To 6         'YYMMDD
-                lngNENGETSUHI = CInt(strNOW.Substring(0, 2)) * 1000000 + CInt(strChk)
+                intNENGETSUHI = CInt(strNOW.Substring(0, 2)) * 1000000 + CInt(strChk)
             Case 7              'YYMMDD (足りないのは1のみと判断)
-                lngNENGETSUHI = CInt(strNOW.Substring(0, 1)) * 10000000 + CInt(strChk)
+                intNENGETSUHI = CInt(strNOW.Substring(0, 1)) * 10000000 + CInt(strChk)
             Case 8              'YYYYMMDD
-                lngNENGETSUHI = CInt(strChk)
+                intNENGETSUHI = CInt(strChk)
         End Select
 
         '日付チェック
-        If IsDate(Format(lngNENGETSUHI, "####/##/##")) Then
-            Return Format(lngNENGETSUHI, "####/##/##")
+        If IsDate(Format(intNENGETSUHI, "####/##/##")) Then
+            Return Format(intNENGETSUHI, "####/##/##")
         Else
             Return ""
         End If

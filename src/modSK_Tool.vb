@@ -103,9 +103,7 @@ Module modSK_Tool
   Public Function fncGetBumonNMForTag(ByVal intBUMON As Integer, _
                                       ByVal intKIKAKMEISAI As Integer) As String
 
-    Dim mstrSname_Name As String = ""
-
-    Return mstrSname_Name
+    Return ""
 
   End Function
 

@@ -4,13 +4,13 @@ Module mod前受
     Public Function fncSetMeisaiData_MA(ByVal strFields() As String, _
                               ByVal lstM As List(Of clsTRTZ.ClsTRTZ.Data_M)) As Boolean
 
-        Dim intSales As Integer
+        Dim intSDate As Integer
 
-        Dim lngText As Long
+        Dim lngJan As Long
         
         Dim udtM_T As New clsTRTZ.ClsTRTZ.Data_M
 
-        Dim dblWORKDBL As Decimal                   ' 作業用
+        Dim decGenkaritu As Decimal                   ' 作業用
         Dim clsTAX As cls共通.mclsTAX
         Dim blnret As Boolean
 
@@ -19,27 +19,27 @@ Module mod前受
 
         ' Field 12 is the product code. A value of 0 marks a department-only sale, which is priced
         ' from the department master instead of the product master.
-        lngText = CType(strFields(12), Long)
+        lngJan = CType(strFields(12), Long)
 
         '部門単位の課税区分がないのでここで判断
         gobjBumon.mudtBUMON = New clsBUMON.mclsBUMON.Data(0) {}
-        intSales = CType(strFields(1), Integer)
+        intSDate = CType(strFields(1), Integer)
 
         ' Field 46 exists only in longer records. Without it the flag is not set here, and unless
         ' it is 2 the first tax number and base prices are used.
         If strFields.Length > 46 Then udtM_T.intTAXSWITCHFLAG = CType(strFields(46), Integer)
 
-        If lngText = 0 Then
+        If lngJan = 0 Then
 
             gobjBumon.mudtBUMON(0).mintKAISYA = gintNowKaisya
             gobjBumon.mudtBUMON(0).mintCD = CType(strFields(10), Integer)
             blnret = gobjBumon.fnc部門_get()
-            dblWORKDBL = gobjBumon.mudtBUMON(0).mdecGENKARITU
+            decGenkaritu = gobjBumon.mudtBUMON(0).mdecGENKARITU
             ' The cost rate falls back to Get原価率 only when the department was found and its own
             ' rate is 0. If the department lookup fails, the rate left in the department row is
             ' used as is.
-            If dblWORKDBL = 0 And blnret = True Then
-                dblWORKDBL = Get原価率(gobjBumon.mudtBUMON(0).mintCD, strFields(2))
+            If decGenkaritu = 0 And blnret = True Then
+                decGenkaritu = Get原価率(gobjBumon.mudtBUMON(0).mintCD, strFields(2))
             End If
 
             ' 商品マスタの変数初期化
@@ -60,7 +60,7 @@ Module mod前受
                 ' Store cost always uses field 17, even when fields 30 and 31 replaced the sale
                 ' prices. For example, 1,000 at a rate of 60 gives 600 before rounding to whole
                 ' units.
-                .mdecDKIN = CType(strFields(17), Decimal) * dblWORKDBL / 100
+                .mdecDKIN = CType(strFields(17), Decimal) * decGenkaritu / 100
                 .mdecDKIN = fncRound(.mdecDKIN, 0, gint端数処理)
                 .EffectiveTaxNo1 = gobjBumon.mudtBUMON(0).EffectiveTaxNo1
                 .EffectiveTaxNo2 = gobjBumon.mudtBUMON(0).EffectiveTaxNo2
@@ -68,7 +68,7 @@ Module mod前受
                 udtM_T.intTAXNO_D = .EffectiveTaxNoD
                 ' Rates are looked up by tax number and the sales date in field 1. A missing rate
                 ' becomes 0 and is logged; the row is still built.
-                udtTaxInfo = gobjTaxmf.GetTaxInfo(.EffectiveTaxNoD, intSales)
+                udtTaxInfo = gobjTaxmf.GetTaxInfo(.EffectiveTaxNoD, intSDate)
                 If udtTaxInfo Is Nothing Then
                     udtM_T.decTAXRATE_D = 0D
                     Write_Log("fncGet税込額", "▲税率の取得失敗。 税率 = 0")
@@ -102,7 +102,7 @@ Module mod前受
             End If
 
             gobjSYOHN.mudtSYOHN(0).mintKAISYA = gintNowKaisya
-            gobjSYOHN.mudtSYOHN(0).mlngCD = lngText
+            gobjSYOHN.mudtSYOHN(0).mlngCD = lngJan
             blnret = gobjSYOHN.fnc商品_get()
             ' A missing product, or one with a deletion date, is only replaced when product
             ' creation is enabled. Otherwise the row is built from whatever the lookup left in the
@@ -111,7 +111,7 @@ Module mod前受
                 If gblnCreateFlagSyohn Then
                     gobjSYOHN.mudtSYOHN(0).mintKAISYA = gintNowKaisya
                     gobjSYOHN.mudtSYOHN(0).mintTENPO = 0
-                    gobjSYOHN.mudtSYOHN(0).mlngCD = lngText
+                    gobjSYOHN.mudtSYOHN(0).mlngCD = lngJan
                     ' The retry reads the shared master under store 0, and CreateSyohn is told
                     ' whether a live product was found there.
                     blnret = gobjSYOHN.fnc商品_get()
@@ -131,7 +131,7 @@ Module mod前受
                 End If
             End If
             udtM_T.intTAXNO_D = gobjSYOHN.mudtSYOHN(0).EffectiveTaxNoD
-            udtTaxInfo = gobjTaxmf.GetTaxInfo(gobjSYOHN.mudtSYOHN(0).EffectiveTaxNoD, intSales)
+            udtTaxInfo = gobjTaxmf.GetTaxInfo(gobjSYOHN.mudtSYOHN(0).EffectiveTaxNoD, intSDate)
             If udtTaxInfo Is Nothing Then
                 udtM_T.decTAXRATE_D = 0D
                 Write_Log("fncGet税込額", "▲税率の取得失敗。 税率 = 0")
@@ -331,7 +331,7 @@ Module mod前受
         ' Field 45 overrides the tax number and field 47 overrides the rate. If neither is present
         ' and the lookup finds nothing, the rate is not set here and nothing is logged.
         If strFields.Length > 45 Then udtM_T.intTAXNO = CType(strFields(45), Integer)
-        udtTaxInfo = gobjTaxmf.GetTaxInfo(udtM_T.intTAXNO, intSales)
+        udtTaxInfo = gobjTaxmf.GetTaxInfo(udtM_T.intTAXNO, intSDate)
         If udtTaxInfo IsNot Nothing Then udtM_T.decTAXRATE = udtTaxInfo.RITU
         If strFields.Length > 47 Then udtM_T.decTAXRATE = CType(strFields(47), Decimal)
 

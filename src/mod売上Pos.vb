@@ -23,7 +23,7 @@ Module mod売上Pos
     ''' </summary>
     Public Function ToUritzFromPos(ByVal strFileName As String, ByRef intCountTotal As Integer) As Integer
 
-        Dim strCSVline As String = ","
+        Dim strDelimiter As String = ","
         Dim CsvIN() As String
         Dim intBangou As Integer
         Dim intCountInsert As Integer
@@ -36,8 +36,8 @@ Module mod売上Pos
 
         Dim blnERR As Boolean = False
 
-        Dim intW1 As Integer
-        Dim intTemp As Integer
+        Dim intKUBN As Integer
+        Dim intLastIndex As Integer
 
         mlstM.Clear()
         mlstBara.Clear()
@@ -56,7 +56,7 @@ Module mod売上Pos
         ' Encoding.Default is the machine's ANSI code page, so the file must be written in it.
         Using MyReader As New Microsoft.VisualBasic.FileIO.TextFieldParser(strFileName, System.Text.Encoding.Default)
 
-            MyReader.SetDelimiters(New String() {strCSVline})
+            MyReader.SetDelimiters(New String() {strDelimiter})
 
             While Not MyReader.EndOfData
 
@@ -70,7 +70,7 @@ Module mod売上Pos
                     ' Field 0 holds the record type. VB Select Case does not fall through, so
                     ' types 50 and 51 are read and ignored.
                     Select Case Trim(CsvIN(0))
-                        Case "60"
+                        Case C_URIAGE_MEISAI
 
                             '売上Ｍ行作成
                             If fncSetMeisaiData(CsvIN, mlstM, True) Then
@@ -92,7 +92,7 @@ Module mod売上Pos
 
                             End If
 
-                        Case "61" '合計行 
+                        Case C_URIAGE_GOUKEI '合計行 
 
                             '売上Ｔデータセット
                             Call subSetGoukeiData(CsvIN, mlstT)
@@ -100,8 +100,8 @@ Module mod売上Pos
                             '売上Ｍに異常がなければ、インサートする。
                             If Trim(CsvIN(12)) = "0" Then
 
-                                intW1 = gobjURTZ.mudtKey.intKUBN
-                                intTemp = mlstT.Count - 1
+                                intKUBN = gobjURTZ.mudtKey.intKUBN
+                                intLastIndex = mlstT.Count - 1
                                 Rem 取消の場合に例外処理が必要
                                 Rem 売掛返品-除外
                                 Rem 現金返品-除外
@@ -109,16 +109,16 @@ Module mod売上Pos
                                 '売掛返品の場合、Tはマイナス。
                                 Rem 現金返品の場合、Tはマイナス。
                                 Rem クレジット返品の場合、Tはマイナス。
-                                If (intW1 >= 23 And intW1 <= 25) Or _
-                                   (intW1 >= 28 And intW1 <= 30) Or _
-                                    intW1 = 61 Then
-                                    mlstT.RemoveAt(intTemp)
+                                If (intKUBN >= 23 And intKUBN <= 25) Or _
+                                   (intKUBN >= 28 And intKUBN <= 30) Or _
+                                    intKUBN = 61 Then
+                                    mlstT.RemoveAt(intLastIndex)
                                     mlstM.Clear()
                                     mlstBara.Clear()
-                                ElseIf (intW1 >= 91 And intW1 <= 94) Or intW1 = 82 Then
+                                ElseIf (intKUBN >= 91 And intKUBN <= 94) Or intKUBN = 82 Then
                                     ' Types 91, 92 and 82 always clear the details. Types 93 and
                                     ' 94 keep them unless gint取消区分の明細Mode is 0.
-                                    If Not (intW1 >= 93 And intW1 <= 94) Or gint取消区分の明細Mode = 0 Then
+                                    If Not (intKUBN >= 93 And intKUBN <= 94) Or gint取消区分の明細Mode = 0 Then
                                         mlstM.Clear()
                                         mlstBara.Clear()
                                     End If
@@ -126,13 +126,13 @@ Module mod売上Pos
                                     ' Moves the newest total to the front. With Count 3, index 2
                                     ' is inserted at 0, its old copy shifts to 3, and index 3 is
                                     ' removed. Later code reads mlstT(0) as the current slip.
-                                    mlstT.Insert(0, mlstT(intTemp))
-                                    mlstT.RemoveAt(intTemp + 1)
+                                    mlstT.Insert(0, mlstT(intLastIndex))
+                                    mlstT.RemoveAt(intLastIndex + 1)
                                 End If
 
                                 ' A slip of type 29 updates the day's weather and saves no sales
                                 ' rows.
-                                If intW1 = 29 Then
+                                If intKUBN = 29 Then
                                     intBangou = fncWeather(strFileName, mlstT(0).intDKUBN)
                                     mlstM.Clear()
                                     mlstBara.Clear()
@@ -142,8 +142,8 @@ Module mod売上Pos
                                     Rem フラグ３と返品時の客数を調整する。
                                     If gint売上取消の客数符号を調整する = 1 Then
                                         '伝票区分が1(売上)or93(取消量販)の時
-                                        If intW1 = 1 OrElse _
-                                           intW1 = 93 Then
+                                        If intKUBN = 1 OrElse _
+                                           intKUBN = 93 Then
                                             '合計行の要素数がある
                                             If mlstT.Count > 0 Then
                                                 Dim w_objT = mlstT(0) '追加：2018/08/21
@@ -188,9 +188,9 @@ Module mod売上Pos
                             End If
 
 
-                        Case "50"
-                        Case "51"
-                        Case "80"
+                        Case C_TORIOKI_MEISAI
+                        Case C_TORIOKI_GOUKEI
+                        Case C_MAEUKE_MEISAI
                             '売上Ｍ行作成
                             If fncSetMeisaiData_MA(CsvIN, mlstM_MA) Then
 
@@ -208,7 +208,7 @@ Module mod売上Pos
 
                             End If
 
-                        Case "81"
+                        Case C_MAEUKE_GOUKEI
 
                             '売上Ｔデータセット
                             Call subSetGoukeiData_MA(CsvIN, mlstT_MA)
@@ -217,8 +217,8 @@ Module mod売上Pos
                             If Trim(CsvIN(12)) = "0" Then
 
                                 ' This path uses the gobjTRTZ key and drops only types 28 and 29.
-                                intW1 = gobjTRTZ.mudtKey.intKUBN
-                                intTemp = mlstT_MA.Count - 1
+                                intKUBN = gobjTRTZ.mudtKey.intKUBN
+                                intLastIndex = mlstT_MA.Count - 1
                                 Rem 取消の場合に例外処理が必要
                                 Rem 売掛返品-除外
                                 Rem 現金返品-除外
@@ -226,21 +226,21 @@ Module mod売上Pos
                                 '売掛返品の場合、Tはマイナス。
                                 Rem 現金返品の場合、Tはマイナス。
                                 Rem クレジット返品の場合、Tはマイナス。
-                                If (intW1 >= 28 And intW1 <= 29) Then
-                                    mlstT_MA.RemoveAt(intTemp)
+                                If (intKUBN >= 28 And intKUBN <= 29) Then
+                                    mlstT_MA.RemoveAt(intLastIndex)
                                     mlstM_MA.Clear()
                                     mlstBara_MA.Clear()
-                                ElseIf (intW1 >= 93 And intW1 <= 94) Then
+                                ElseIf (intKUBN >= 93 And intKUBN <= 94) Then
                                     If gint取消区分の明細Mode = 0 Then
                                         mlstM_MA.Clear()
                                         mlstBara_MA.Clear()
                                     End If
                                 Else
-                                    mlstT_MA.Insert(0, mlstT_MA(intTemp))
-                                    mlstT_MA.RemoveAt(intTemp + 1)
+                                    mlstT_MA.Insert(0, mlstT_MA(intLastIndex))
+                                    mlstT_MA.RemoveAt(intLastIndex + 1)
                                 End If
 
-                                If intW1 = 29 Then
+                                If intKUBN = 29 Then
                                     ' fncWeather keys EIGYO by gobjURTZ.mudtKey; this slip's key is in gobjTRTZ.
                                     gobjURTZ.mudtKey = clsURTZ.ClsURTZ.CopyFields(Of clsURTZ.ClsURTZ.Data_Key)(gobjTRTZ.mudtKey)
                                     intBangou = fncWeather(strFileName, mlstT_MA(0).intDKUBN)
