@@ -82,9 +82,9 @@ Lfor:
             If glngQuitDateTime < CLng(Format(Now, "yyyyMMddHHmm")) Or gblnASP Then
 
                 mblnLoop = False
-                Dim QSTRING As String = gstrAPL_PATH & "\EndHostMsHT.exe"
-                If IO.File.Exists(QSTRING) And Not gblnASP Then
-                    Shell(QSTRING, AppWinStyle.Hide)
+                Dim strEndHostMsHTExe As String = gstrAPL_PATH & "\EndHostMsHT.exe"
+                If IO.File.Exists(strEndHostMsHTExe) And Not gblnASP Then
+                    Shell(strEndHostMsHTExe, AppWinStyle.Hide)
                 End If
 
                 '終了時にCSV吸い上げを行う
@@ -111,9 +111,9 @@ Lfor:
                 End If
 
                 ' Backup.exe starts after the sales files are written.
-                Dim QSTRING2 As String = gstrAPL_PATH & "\Backup.exe"
-                If IO.File.Exists(QSTRING2) And Not gblnASP Then
-                    Shell(QSTRING2, AppWinStyle.NormalFocus)
+                Dim strBackupExe As String = gstrAPL_PATH & "\Backup.exe"
+                If IO.File.Exists(strBackupExe) And Not gblnASP Then
+                    Shell(strBackupExe, AppWinStyle.NormalFocus)
                 End If
             End If
 
@@ -302,51 +302,51 @@ Lfor:
 
         Try
             Using sr = New StreamReader(strFileName, enc)
-                gudtRestXmIni = CType(Serializer.Deserialize(sr), RestXmlData)
+                gudtRestXmlIni = CType(Serializer.Deserialize(sr), RestXmlData)
             End Using
-            gstrRestTenpo = gudtRestXmIni.XmlTenpo
+            gstrRestTenpo = gudtRestXmlIni.XmlTenpo
             Dim INTKEY As Integer = 0
             ' Each entry is kept only if it parses as an integer. The key is its position (1 to
             ' 20), and the value is stored as the original string.
-            If Integer.TryParse(gudtRestXmIni.XmlKubn1, INTKEY) Then gditRestTender.Add("1", gudtRestXmIni.XmlKubn1)
+            If Integer.TryParse(gudtRestXmlIni.XmlKubn1, INTKEY) Then gditRestTender.Add("1", gudtRestXmlIni.XmlKubn1)
             INTKEY = 0
-            If Integer.TryParse(gudtRestXmIni.XmlKubn2, INTKEY) Then gditRestTender.Add("2", gudtRestXmIni.XmlKubn2)
+            If Integer.TryParse(gudtRestXmlIni.XmlKubn2, INTKEY) Then gditRestTender.Add("2", gudtRestXmlIni.XmlKubn2)
             INTKEY = 0
-            If Integer.TryParse(gudtRestXmIni.XmlKubn3, INTKEY) Then gditRestTender.Add("3", gudtRestXmIni.XmlKubn3)
+            If Integer.TryParse(gudtRestXmlIni.XmlKubn3, INTKEY) Then gditRestTender.Add("3", gudtRestXmlIni.XmlKubn3)
             INTKEY = 0
-            If Integer.TryParse(gudtRestXmIni.XmlKubn4, INTKEY) Then gditRestTender.Add("4", gudtRestXmIni.XmlKubn4)
+            If Integer.TryParse(gudtRestXmlIni.XmlKubn4, INTKEY) Then gditRestTender.Add("4", gudtRestXmlIni.XmlKubn4)
             INTKEY = 0
-            If Integer.TryParse(gudtRestXmIni.XmlKubn5, INTKEY) Then gditRestTender.Add("5", gudtRestXmIni.XmlKubn5)
+            If Integer.TryParse(gudtRestXmlIni.XmlKubn5, INTKEY) Then gditRestTender.Add("5", gudtRestXmlIni.XmlKubn5)
             INTKEY = 0
-            If Integer.TryParse(gudtRestXmIni.XmlKubn6, INTKEY) Then gditRestTender.Add("6", gudtRestXmIni.XmlKubn6)
+            If Integer.TryParse(gudtRestXmlIni.XmlKubn6, INTKEY) Then gditRestTender.Add("6", gudtRestXmlIni.XmlKubn6)
             INTKEY = 0
-            If Integer.TryParse(gudtRestXmIni.XmlKubn7, INTKEY) Then gditRestTender.Add("7", gudtRestXmIni.XmlKubn7)
+            If Integer.TryParse(gudtRestXmlIni.XmlKubn7, INTKEY) Then gditRestTender.Add("7", gudtRestXmlIni.XmlKubn7)
             INTKEY = 0
-            If Integer.TryParse(gudtRestXmIni.XmlKubn8, INTKEY) Then gditRestTender.Add("8", gudtRestXmIni.XmlKubn8)
+            If Integer.TryParse(gudtRestXmlIni.XmlKubn8, INTKEY) Then gditRestTender.Add("8", gudtRestXmlIni.XmlKubn8)
             INTKEY = 0
-            If Integer.TryParse(gudtRestXmIni.XmlKubn9, INTKEY) Then gditRestTender.Add("9", gudtRestXmIni.XmlKubn9)
+            If Integer.TryParse(gudtRestXmlIni.XmlKubn9, INTKEY) Then gditRestTender.Add("9", gudtRestXmlIni.XmlKubn9)
             INTKEY = 0
-            If Integer.TryParse(gudtRestXmIni.XmlKubn10, INTKEY) Then gditRestTender.Add("10", gudtRestXmIni.XmlKubn10)
+            If Integer.TryParse(gudtRestXmlIni.XmlKubn10, INTKEY) Then gditRestTender.Add("10", gudtRestXmlIni.XmlKubn10)
             INTKEY = 0
-            If Integer.TryParse(gudtRestXmIni.XmlKubn11, INTKEY) Then gditRestTender.Add("11", gudtRestXmIni.XmlKubn11)
+            If Integer.TryParse(gudtRestXmlIni.XmlKubn11, INTKEY) Then gditRestTender.Add("11", gudtRestXmlIni.XmlKubn11)
             INTKEY = 0
-            If Integer.TryParse(gudtRestXmIni.XmlKubn12, INTKEY) Then gditRestTender.Add("12", gudtRestXmIni.XmlKubn12)
+            If Integer.TryParse(gudtRestXmlIni.XmlKubn12, INTKEY) Then gditRestTender.Add("12", gudtRestXmlIni.XmlKubn12)
             INTKEY = 0
-            If Integer.TryParse(gudtRestXmIni.XmlKubn13, INTKEY) Then gditRestTender.Add("13", gudtRestXmIni.XmlKubn13)
+            If Integer.TryParse(gudtRestXmlIni.XmlKubn13, INTKEY) Then gditRestTender.Add("13", gudtRestXmlIni.XmlKubn13)
             INTKEY = 0
-            If Integer.TryParse(gudtRestXmIni.XmlKubn14, INTKEY) Then gditRestTender.Add("14", gudtRestXmIni.XmlKubn14)
+            If Integer.TryParse(gudtRestXmlIni.XmlKubn14, INTKEY) Then gditRestTender.Add("14", gudtRestXmlIni.XmlKubn14)
             INTKEY = 0
-            If Integer.TryParse(gudtRestXmIni.XmlKubn15, INTKEY) Then gditRestTender.Add("15", gudtRestXmIni.XmlKubn15)
+            If Integer.TryParse(gudtRestXmlIni.XmlKubn15, INTKEY) Then gditRestTender.Add("15", gudtRestXmlIni.XmlKubn15)
             INTKEY = 0
-            If Integer.TryParse(gudtRestXmIni.XmlKubn16, INTKEY) Then gditRestTender.Add("16", gudtRestXmIni.XmlKubn16)
+            If Integer.TryParse(gudtRestXmlIni.XmlKubn16, INTKEY) Then gditRestTender.Add("16", gudtRestXmlIni.XmlKubn16)
             INTKEY = 0
-            If Integer.TryParse(gudtRestXmIni.XmlKubn17, INTKEY) Then gditRestTender.Add("17", gudtRestXmIni.XmlKubn17)
+            If Integer.TryParse(gudtRestXmlIni.XmlKubn17, INTKEY) Then gditRestTender.Add("17", gudtRestXmlIni.XmlKubn17)
             INTKEY = 0
-            If Integer.TryParse(gudtRestXmIni.XmlKubn18, INTKEY) Then gditRestTender.Add("18", gudtRestXmIni.XmlKubn18)
+            If Integer.TryParse(gudtRestXmlIni.XmlKubn18, INTKEY) Then gditRestTender.Add("18", gudtRestXmlIni.XmlKubn18)
             INTKEY = 0
-            If Integer.TryParse(gudtRestXmIni.XmlKubn19, INTKEY) Then gditRestTender.Add("19", gudtRestXmIni.XmlKubn19)
+            If Integer.TryParse(gudtRestXmlIni.XmlKubn19, INTKEY) Then gditRestTender.Add("19", gudtRestXmlIni.XmlKubn19)
             INTKEY = 0
-            If Integer.TryParse(gudtRestXmIni.XmlKubn20, INTKEY) Then gditRestTender.Add("20", gudtRestXmIni.XmlKubn20)
+            If Integer.TryParse(gudtRestXmlIni.XmlKubn20, INTKEY) Then gditRestTender.Add("20", gudtRestXmlIni.XmlKubn20)
         Catch ex As System.IO.FileNotFoundException
             gstrRestTenpo = "-1"
         Catch ex As Exception

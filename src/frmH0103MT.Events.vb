@@ -49,13 +49,13 @@ Partial Public Class frmH0103MT
 
         ''-------------------- デシリアライズ
         Dim enc As Encoding = Encoding.GetEncoding("Shift_JIS")
-        Dim x As New System.Xml.Serialization.XmlSerializer(GetType(XmlData))
+        Dim Serializer As New System.Xml.Serialization.XmlSerializer(GetType(XmlData))
 
         Try
 
             Using sr As StreamReader = New StreamReader(strXmlIni, enc)
 
-                mudtXmlIni = CType(x.Deserialize(sr), XmlData)
+                mudtXmlIni = CType(Serializer.Deserialize(sr), XmlData)
 
             End Using
 
@@ -261,7 +261,7 @@ Partial Public Class frmH0103MT
     ''20180208 _#2 外部呼出し処理追加
     Private Sub sbProcess()
 
-        Dim mstrExeFile As String
+        Dim strExeFile As String
         Dim strStartUpPath As String
         Dim dtmBufTime As DateTime
         Dim HohanFileResult As String = ""
@@ -269,9 +269,9 @@ Partial Public Class frmH0103MT
         ' 自プログラムの実行ディレクトリ取得
         strStartUpPath = My.Computer.FileSystem.CurrentDirectory
         ' ファイル名のフルパス作成
-        mstrExeFile = System.IO.Directory.GetCurrentDirectory() + "\" & gstr外部呼出プログラム
+        strExeFile = System.IO.Directory.GetCurrentDirectory() + "\" & gstr外部呼出プログラム
         ' 存在チエック
-        If System.IO.File.Exists(mstrExeFile) = False Then
+        If System.IO.File.Exists(strExeFile) = False Then
             Exit Sub
         End If
 

@@ -207,7 +207,7 @@ Partial Public Class frmH0103MT
     Private Function fncMake_PSEND(ByVal row As DataRow, _
                                     ByVal dtbRegMf As DataTable) As Boolean
         Dim intKaisya As Integer = CInt(row("KAISYA"))  '会社コード
-        Dim intTempo As Integer = CInt(row("TENPO"))    '店コード
+        Dim intTenpo As Integer = CInt(row("TENPO"))    '店コード
 
         Dim strWhere As String = ""
         Dim strSQL As String = ""               'SQL文、MAX(SEQNO)取得用
@@ -243,7 +243,7 @@ Partial Public Class frmH0103MT
             ' run.
             sqlCmd = sqlCmd & "UPDATE " & MakeTBL(i) & " SET PGMID = 'H0103MT'"
             sqlCmd = sqlCmd & "  WHERE KAISYA = " & intKaisya.ToString
-            sqlCmd = sqlCmd & "  AND TENPO = " & intTempo.ToString
+            sqlCmd = sqlCmd & "  AND TENPO = " & intTenpo.ToString
 
             intQueryUpdateCount = fncExecuteNonQuery(sqlCmd)
             If intQueryUpdateCount <= 0 Then
@@ -260,11 +260,11 @@ Partial Public Class frmH0103MT
                 Case "SPOSPARA" : blnPatternCsv = False
                 Case "STNDER" : blnPatternCsv = False
                 Case "SPRISET" : blnPatternCsv = False
-                Case "SADVERT" : strSQL = fncMakeSQL_SADVERT(intKaisya, intTempo)
+                Case "SADVERT" : strSQL = fncMakeSQL_SADVERT(intKaisya, intTenpo)
                     blnPatternCsv = True
-                Case "SPKEY" : strSQL = fncMakeSQL_SPKEY(intKaisya, intTempo)
+                Case "SPKEY" : strSQL = fncMakeSQL_SPKEY(intKaisya, intTenpo)
                     blnPatternCsv = True
-                Case "SFSCKEY" : strSQL = fncMakeSQL_SFSCKEY(intKaisya, intTempo)
+                Case "SFSCKEY" : strSQL = fncMakeSQL_SFSCKEY(intKaisya, intTenpo)
                     blnPatternCsv = True
             End Select
 
@@ -274,13 +274,13 @@ Partial Public Class frmH0103MT
             If blnUpdateRegmess AndAlso
                0 < dtbSrtext.Rows.Count Then
                 '該当会社レコード（その他）
-                blnUpdateRegmess = AppendAllRegDirPSEND(intKaisya, dtbRegMf, dtbSrtext, blnPatternCsv, intTempo)
+                blnUpdateRegmess = AppendAllRegDirPSEND(intKaisya, dtbRegMf, dtbSrtext, blnPatternCsv, intTenpo)
                 If blnUpdateRegmess Then
 
                     strSub = ""
                     strSub = strSub & " DELETE FROM " & MakeTBL(i)
                     strSub = strSub & "   WHERE KAISYA = " & intKaisya.ToString
-                    strSub = strSub & "   AND TENPO = " & intTempo.ToString
+                    strSub = strSub & "   AND TENPO = " & intTenpo.ToString
                     strSub = strSub & "   AND PGMID = 'H0103MT'"
 
                     'データの送信が済んだ物を削除する
@@ -409,14 +409,14 @@ Partial Public Class frmH0103MT
         Dim strCsvDate As String = ""
         Dim strCsvTime As String = ""
 
-        Dim streamReader As Stream
+        Dim cStream As Stream
         Dim writeStM As StreamWriter
 
         Try
             ' FileShare.None makes the append fail while anything else has the file open. The
             ' caller retries once.
-            streamReader = File.Open(strFileName, FileMode.Append, FileAccess.Write, FileShare.None)
-            writeStM = New StreamWriter(streamReader, System.Text.Encoding.Default)
+            cStream = File.Open(strFileName, FileMode.Append, FileAccess.Write, FileShare.None)
+            writeStM = New StreamWriter(cStream, System.Text.Encoding.Default)
             Using writeStM
                 writeStM.AutoFlush = True
 
@@ -537,9 +537,9 @@ Partial Public Class frmH0103MT
         ' Returns True as soon as one folder holds a matching file. The Handy folder itself is
         ' checked first; only then are its subfolders with two or more dots checked, using a
         ' different pattern set.
-        Dim strHANDYPath As String = gstrAPL_PATH & "\Handy"
-        ' Room for C_HEIGHT_NORMAL (65) subfolders.
-        Dim strIPRoot(C_HEIGHT_NORMAL - 1) As String
+        Dim strHANDYPath As String = gstrAPL_PATH & C_DIR_HANDY
+        ' Room for C_MAX_HHT + 1 (65) subfolders.
+        Dim strIPRoot(C_MAX_HHT) As String
         Dim intIPCnt As Integer = -1
         Dim colIPDir As System.Collections.ObjectModel.ReadOnlyCollection(Of String)
         Dim intRetu As Integer
@@ -568,7 +568,7 @@ Partial Public Class frmH0103MT
                 If blnBeforeQuit = True Then
                     ' Old Data_Bak files are removed only in folders reached before the first hit,
                     ' since the loop returns early.
-                    subDeleteOldFile(strIPDir & "\Data_Bak\")
+                    subDeleteOldFile(strIPDir & C_DIR_BACK & "\")
                 End If
 
                 If Syori_RcvFile(strIPDir, strSocFile) = True Then
@@ -596,17 +596,15 @@ Partial Public Class frmH0103MT
 
     Private Function Syori_RcvFile(ByVal strDir As String, ByVal strFileType() As String) As Boolean
         Dim colSocFile As System.Collections.ObjectModel.ReadOnlyCollection(Of String)
-        Dim strTemp As String
         Dim arrTemp() As String
-        strTemp = strDir
-        arrTemp = strTemp.Split("."c)
+        arrTemp = strDir.Split("."c)
 
         ' Only the top level of strDir is searched.
         colSocFile = My.Computer.FileSystem.GetFiles(strDir, FileIO.SearchOption.SearchTopLevelOnly, strFileType)
 
         With Me
             .lblCircle.ForeColor = Color.Blue
-            If strDir = gstrAPL_PATH & "\Handy" Then
+            If strDir = gstrAPL_PATH & C_DIR_HANDY Then
                 .lblAccess1.Text = "ＨＴ"
                 .lblTenpo.Text = "収集ﾃﾞｰﾀ"
             Else
@@ -829,11 +827,11 @@ Partial Public Class frmH0103MT
         ReDim mlngKey(intMaxCnt - 1)
 
         Try
-            Using fsDummy As New FileStream(strFileName, FileMode.Open, FileAccess.Read, FileShare.Read)
-                Using swDummy As New StreamReader(fsDummy, System.Text.Encoding.UTF8)
+            Using fsJnl As New FileStream(strFileName, FileMode.Open, FileAccess.Read, FileShare.Read)
+                Using srJnl As New StreamReader(fsJnl, System.Text.Encoding.UTF8)
 
-                    Do Until swDummy.EndOfStream
-                        strBuff = swDummy.ReadLine
+                    Do Until srJnl.EndOfStream
+                        strBuff = srJnl.ReadLine
 
                         ' The key is taken from the stored, tab-separated line. AddTab moves raw
                         ' characters 16-23 to 19-26 and raw 24-26 to 28-30, so this 13-digit key
@@ -861,7 +859,6 @@ Partial Public Class frmH0103MT
     End Function
 
     Private Function AddTab(ByVal strSoc As String) As String
-        Dim strSaki As String
         Dim strBuff As String
 
         ' Splits the raw line into fields of 8, 5, 3, 8, 3 and 2 characters plus the rest, joined
@@ -881,9 +878,7 @@ Partial Public Class frmH0103MT
                     strSoc.Substring(29, strSoc.Length - 29)
 
 
-        strSaki = GetFixedByteSize(strBuff, 75)
-
-        Return strSaki
+        Return GetFixedByteSize(strBuff, 75)
 
     End Function
 

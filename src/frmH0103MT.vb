@@ -92,9 +92,9 @@ Partial Public Class frmH0103MT
     Friend WithEvents lblQuitGuid As System.Windows.Forms.Label
 
     ''' <summary>
-    ''' This is a public field that other code can assign; it holds Nothing until it is set.
+    ''' This is a public field that other code can assign; its strings are Nothing until ReadRestIni sets it.
     ''' </summary>
-    Public gudtRestXmIni As RestXmlData '共通初期設定ファイル
+    Public gudtRestXmlIni As RestXmlData '共通初期設定ファイル
 
 #Region "変数定義"
     Private mudtXmlIni As XmlData '個別初期設定ファイル
@@ -115,7 +115,7 @@ Partial Public Class frmH0103MT
     Private Const C_FILE_PSEND As String = "PSEND.CSV"
 
     ''' <summary>
-    ''' Like the flags array above, this is Nothing until it is allocated.
+    ''' This is Nothing until it is allocated.
     ''' </summary>
     Private mlngKey() As Long           'LISTの入力チェック用
     ''' <summary>
