@@ -289,13 +289,11 @@ Public Class clsURLOAN
         '　備考       :
         '**************************************************************************************
 
-        Dim cnOMR As OracleConnection
         Dim oraCOM As Oracle.DataAccess.Client.OracleCommand
         Dim intSTAT As Integer
 
         intSTAT = 0
-        cnOMR = mobjCommDB.mcnnMate
-        oraCOM = cnOMR.CreateCommand()
+        oraCOM = mobjCommDB.mcnnMate.CreateCommand()
 
         Try
             With oraCOM
@@ -339,13 +337,11 @@ Public Class clsURLOAN
         '　戻り値     ：
         '　備考       :
         '**************************************************************************************
-        Dim cnOMR As OracleConnection
         Dim oraCOM As Oracle.DataAccess.Client.OracleCommand
         Dim intSTAT As Integer
 
         intSTAT = 0
-        cnOMR = mobjCommDB.mcnnMate
-        oraCOM = cnOMR.CreateCommand()
+        oraCOM = mobjCommDB.mcnnMate.CreateCommand()
         ' Cleared first so a caller checking for Nothing sees it when ExecuteReader throws.
         oraReader = Nothing
 

@@ -73,8 +73,7 @@ Public Class clsUriFile
                 .urtzKey = urtzKey
             }
 
-            Dim uriData As DataTable = SelectUriData(criteria)
-            Return Write(uriData, overwrite)
+            Return Write(SelectUriData(criteria), overwrite)
         Catch ex As Exception
             Write_Log("clsUriFile.Write", "★Error : " & ex.Message)
         End Try
@@ -88,8 +87,7 @@ Public Class clsUriFile
                 .hms = hms
             }
 
-            Dim uriData As DataTable = SelectUriData(criteria)
-            Return Write(uriData, overwrite)
+            Return Write(SelectUriData(criteria), overwrite)
         Catch ex As Exception
             Write_Log("clsUriFile.Write", "★Error : " & ex.Message)
         End Try

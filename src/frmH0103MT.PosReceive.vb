@@ -83,8 +83,8 @@ Partial Public Class frmH0103MT
                 ' surrounding spaces, are polled. DeleteBackUpFile uses the same test.
                 If CInt(row("OPEN_SW")) = 0 And row("TANMATU").ToString.Trim.ToUpper = "MATE" Then
                     gintNowKaisya = CInt(row("KAISYA"))
-                    Dim colRegCd As ComboBox = Nothing
-                    subMF_Index_Get_Bumon(colRegCd)
+                    Dim cboBumon As ComboBox = Nothing
+                    subMF_Index_Get_Bumon(cboBumon)
                     With Me
                         .lblCircle.ForeColor = Drawing.Color.Blue
                         .lblAccess1.Text = mudtXmlIni.XmlTenpoTitle
@@ -262,11 +262,11 @@ Partial Public Class frmH0103MT
     ''' <param name="intCount"></param>
     ''' <remarks></remarks>
     Private Sub UpdateRegMaster(strMode As String, row As DataRow, intErr As Integer, intCount As Integer, Optional strDateTime As String = "")
-        Dim lngCommit As Integer
+        Dim intCol As Integer
         Try
             'RegMaster情報の更新
-            For lngCommit = 0 To gobjRegMF.mbln有効.Length - 1
-                gobjRegMF.mbln有効(lngCommit) = False
+            For intCol = 0 To gobjRegMF.mbln有効.Length - 1
+                gobjRegMF.mbln有効(intCol) = False
             Next
 
             ' A single element means the update carries only this register.
@@ -342,16 +342,16 @@ Partial Public Class frmH0103MT
     Private Function fncCheckDateType(strFileName As String) As Boolean
         Dim bRetc As Boolean = False
         Try
-            Dim strParse As String
-            Dim intDate As Integer
+            Dim strDate As String
+            Dim intTime As Integer
 
-            strParse = strFileName.Substring(0, 6)
-            intDate = CInt(strFileName.Substring(6, 6))
-            If IsDate("20" + Format(CInt(strParse), "00/00/00")) = True Then
+            strDate = strFileName.Substring(0, 6)
+            intTime = CInt(strFileName.Substring(6, 6))
+            If IsDate("20" + Format(CInt(strDate), "00/00/00")) = True Then
                 ' CInt drops leading zeros and the "00:00:00" pattern puts them back, with the
                 ' colons as literal characters. For example, "093045" becomes 93045 and then
                 ' "09:30:45". The date part works the same way, giving "20yy/MM/dd".
-                If IsDate(Format(intDate, "00:00:00")) = True Then
+                If IsDate(Format(intTime, "00:00:00")) = True Then
                     bRetc = True
                 End If
             End If
@@ -368,19 +368,19 @@ Partial Public Class frmH0103MT
     ''' </summary>
     Private Sub DeleteBackUpFile()
         Dim row As DataRow
-        Dim strPosRecvDir As String = ""
+        Dim strBackUpDir As String = ""
 
         For Each row In gobjRegMF.mDBTable.Rows
             If CInt(row("OPEN_SW")) = 0 And row("TANMATU").ToString.Trim.ToUpper = "MATE" Then
                 '取り込んだデータをBackUpファイルに追加する
 
-                strPosRecvDir = GetRegDir(row, mudtXmlIni.XmlFtpRoot) + "BackUP\"
+                strBackUpDir = GetRegDir(row, mudtXmlIni.XmlFtpRoot) + "BackUP\"
 
-                If Directory.Exists(strPosRecvDir) = False Then
+                If Directory.Exists(strBackUpDir) = False Then
                     Continue For
                 End If
                 Dim strSubFile As String
-                For Each strSubFile In My.Computer.FileSystem.GetFiles(strPosRecvDir)
+                For Each strSubFile In My.Computer.FileSystem.GetFiles(strBackUpDir)
                     Dim fi As FileInfo = My.Computer.FileSystem.GetFileInfo(strSubFile)
                     ' CreationTime is when the backup file was first written, and appends do
                     ' not change it. A file that is still being appended to is therefore
@@ -421,8 +421,7 @@ Partial Public Class frmH0103MT
                 Using writer As New System.IO.StreamWriter(strBackUpFile, True, System.Text.Encoding.Default)
                     '内容を全て読み込む
                     While reader.EndOfStream = False
-                        Dim s As String = reader.ReadLine
-                        writer.WriteLine(s)
+                        writer.WriteLine(reader.ReadLine)
                     End While
                 End Using
             End Using
@@ -440,13 +439,13 @@ Partial Public Class frmH0103MT
     ''' dialog.
     ''' </summary>
     Private Sub subToErrDir(row As DataRow, strFileName As String)
-        Dim strRecvPrefix As String
+        Dim strErrDir As String
         Dim strErrFile As String
         Dim strPosRecvDir As String
         Try
             strPosRecvDir = GetRegDir(row, mudtXmlIni.XmlFtpRoot)
             Dim strFtpRoot As String = Trim(mudtXmlIni.XmlFtpRoot)
-            strRecvPrefix = ""
+            strErrDir = ""
             ' Chars(Length - 1) throws on an empty XmlFtpRoot. That is caught below, and the
             ' file stays in the register folder.
             If strFtpRoot.Chars(strFtpRoot.Length - 1) <> "\" Then
@@ -454,25 +453,25 @@ Partial Public Class frmH0103MT
             End If
             ' Error files from every store and register of one company share a single folder,
             ' <root>\KAISYA<n>\ErrData\.
-            strRecvPrefix = strFtpRoot + "KAISYA" + row("KAISYA").ToString + "\ErrData\"
-            If Directory.Exists(strRecvPrefix) = False Then
-                Directory.CreateDirectory(strRecvPrefix)
+            strErrDir = strFtpRoot + "KAISYA" + row("KAISYA").ToString + "\ErrData\"
+            If Directory.Exists(strErrDir) = False Then
+                Directory.CreateDirectory(strErrDir)
             End If
 
             With row
                 ' The T/R prefix keeps names from different registers apart. For example,
                 ' TENPO 12, CD 3 and "X.CSV" give "T00012R003-X.CSV". Overwrite is True, so a
                 ' later error with the same name replaces the earlier file.
-                strErrFile = strRecvPrefix + "T" + Format(.Item("TENPO"), "00000") + "R" + Format(.Item("CD"), "000") + "-" + strFileName
+                strErrFile = strErrDir + "T" + Format(.Item("TENPO"), "00000") + "R" + Format(.Item("CD"), "000") + "-" + strFileName
                 My.Computer.FileSystem.MoveFile(strPosRecvDir + strFileName, strErrFile, True)
 
                 ' frmErrMsg is the form's default instance, so every error reuses one dialog,
                 ' which shows the latest file.
                 Dim objfrmErrDlg As frmErrMsg
                 objfrmErrDlg = frmErrMsg
-                objfrmErrDlg.gstrDir = strRecvPrefix
+                objfrmErrDlg.gstrDir = strErrDir
                 ' Removing the folder prefix leaves only the error file's name.
-                objfrmErrDlg.gstrFile = Replace(strErrFile, strRecvPrefix, "")
+                objfrmErrDlg.gstrFile = Replace(strErrFile, strErrDir, "")
                 frmErrMsg.Show()
             End With
         Catch ex As Exception

@@ -126,7 +126,7 @@ Module modH0103MT
     Public gintIni端末 As Integer                                                       'POS端末No初期値
     Public gstrIni端末名称 As String                                                    'POS端末名称初期値
     Public glngIni担当者 As Long                                                        '担当者初期値
-    Public gintInt複数起動 As Integer                                                   '複数起動されたら１
+    Public gintIni複数起動 As Integer                                                   '複数起動されたら１
     Public gstrIniオラクル As String                                                    'オラクルサーバー
     Public gstrIniCSV_READ_PATH As String                                               'CSV読み込み元フォルダー
     Public gstrIniCSV_READ_PATHLast As String                                           '最新日付のCSV読み込み元フォルダー
@@ -272,7 +272,7 @@ Module modH0103MT
         gintIni端末 = CType(gobjCommDB.Xml初期設定.Xml端末, Integer)
         gstrIni端末名称 = gobjCommDB.Xml初期設定.Xml端末名称
         glngIni担当者 = CType(gobjCommDB.Xml初期設定.Xml担当者, Long)
-        gintInt複数起動 = CType(gobjCommDB.Xml初期設定.Xml複数起動, Integer)
+        gintIni複数起動 = CType(gobjCommDB.Xml初期設定.Xml複数起動, Integer)
         gstrIniオラクル = gobjCommDB.Xml初期設定.Xmlオラクル
         gstrIniCSV_READ_PATH = gobjCommDB.Xml初期設定.XmlCSV_READ_PATH
         gstrIniCSV_READ_PATHLast = gobjCommDB.Xml初期設定.XmlCSV_READ_PATHLast
@@ -732,15 +732,13 @@ Module modH0103MT
     Public Function CheckMakeDir(ByRef strDir As String) As Boolean
 
         CheckMakeDir = False
-        Dim strerror As String
         Try
             If IO.Directory.Exists(strDir) = False Then                '存在するか？
                 IO.Directory.CreateDirectory(strDir)                   '無ければ作成する。 
             End If
             Return True
         Catch ex As Exception
-            strerror = "■ Failure  Dir = " & strDir
-            Write_Log("MakeDir", strerror)
+            Write_Log("MakeDir", "■ Failure  Dir = " & strDir)
         End Try
         Return False
     End Function
