@@ -77,7 +77,7 @@ Module mod売上Pos
 
                                 '商品評価区分が１のバラ行 を作成
                                 If mlstM(mlstM.Count - 1).intMKUBN = 1 Then
-                                    ' CInt throws on a non-numeric slip number, and the per-line
+                                    ' CInt throws on a non-numeric store code, and the per-line
                                     ' Catch handles it.
                                     If fncAdd売上バラ(mlstM(mlstM.Count - 1), mlstBara, CInt(CsvIN(2))) < 0 Then
 
